@@ -1,0 +1,44 @@
+''' <summary>
+''' The frame of every page: the menu and the ScriptManager the pages' UpdatePanels need.
+''' </summary>
+Public Class MasterPage
+    Inherits System.Web.UI.MasterPage
+
+    Protected WithEvents Menu_Panel As Global.System.Web.UI.WebControls.Panel
+    Protected WithEvents User_Label As Global.System.Web.UI.WebControls.Label
+
+    ''' <summary>
+    ''' Menu entries: the device type whose presence in CGlobal.GetDeviceList shows the entry
+    ''' ("" = always shown), its text and its page.
+    ''' </summary>
+    Private Shared ReadOnly MenuEntries As String(,) = {
+        {"WSTM", "WSTM Alarm Reset", "AlarmReset_ST.aspx"},
+        {"", "Node Data", "NodeData1.aspx"}}
+
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        UpdateMenu()
+    End Sub
+
+    ''' <summary>
+    ''' Rebuilds the menu from the stored device list; Admin calls it after saving the list.
+    ''' </summary>
+    Public Sub UpdateMenu()
+        Dim deviceList As String = New CGlobal().GetDeviceList()
+        Menu_Panel.Controls.Clear()
+        For i As Integer = 0 To MenuEntries.GetLength(0) - 1
+            If MenuEntries(i, 0) = "" OrElse deviceList.Contains(MenuEntries(i, 0)) Then
+                Dim link As New HyperLink()
+                link.Text = MenuEntries(i, 1)
+                link.NavigateUrl = "~/" & MenuEntries(i, 2)
+                link.CssClass = "menu-item"
+                Menu_Panel.Controls.Add(link)
+            End If
+        Next
+        If Page.User IsNot Nothing AndAlso Page.User.Identity.IsAuthenticated Then
+            User_Label.Text = "Signed in as " & Page.User.Identity.Name
+        Else
+            User_Label.Text = ""
+        End If
+    End Sub
+
+End Class

@@ -1,0 +1,54 @@
+#!/usr/bin/env bash
+# Builds the site and serves it in the foreground on http://127.0.0.1:$PORT/ (default 8080):
+# fastcgi-mono-server4 behind nginx. Ctrl-C stops all it started.
+# Settings: PORT (site), FCGI_PORT (mono's FastCGI socket), RUN_DIR (working folder, default ./run).
+set -euo pipefail
+ROOT=$(cd "$(dirname "$0")" && pwd)
+PORT=${PORT:-8080}
+FCGI_PORT=${FCGI_PORT:-9010}
+RUN_DIR=${RUN_DIR:-$ROOT/run}
+SITE=$ROOT/src
+
+dotnet build "$SITE/App.vbproj" -nologo -v:q
+
+# The working folder holds the paths the code names (C:\TALVITRALog, c:\wgrlog) under MONO_IOMAP.
+mkdir -p "$RUN_DIR/C:/TALVITRALog" "$RUN_DIR/C:/wgrlog" "$RUN_DIR/nginx"
+
+pids=()
+stop() { trap - INT TERM EXIT; for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; wait 2>/dev/null || true; }
+trap stop INT TERM EXIT
+
+cat > "$RUN_DIR/nginx/nginx.conf" <<CONF
+worker_processes 1;
+pid $RUN_DIR/nginx/nginx.pid;
+error_log $RUN_DIR/nginx/error.log;
+events { worker_connections 64; }
+http {
+  access_log $RUN_DIR/nginx/access.log;
+  client_body_temp_path $RUN_DIR/nginx/body;
+  fastcgi_temp_path $RUN_DIR/nginx/fastcgi;
+  proxy_temp_path $RUN_DIR/nginx/proxy;
+  uwsgi_temp_path $RUN_DIR/nginx/uwsgi;
+  scgi_temp_path $RUN_DIR/nginx/scgi;
+  server {
+    listen 127.0.0.1:$PORT;
+    root $SITE;
+    location / {
+      fastcgi_pass 127.0.0.1:$FCGI_PORT;
+      include /etc/nginx/fastcgi_params;
+      fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+      fastcgi_param PATH_INFO "";
+      fastcgi_read_timeout 300;
+    }
+  }
+}
+CONF
+
+(cd "$RUN_DIR" && MONO_IOMAP=all MONO_REGISTRY_PATH="$SITE/App_Data/Registry" \
+  MONO_EVENTLOG_TYPE="local:$RUN_DIR/eventlog" \
+  exec fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:$FCGI_PORT) &
+pids+=($!)
+nginx -c "$RUN_DIR/nginx/nginx.conf" -g 'daemon off;' &
+pids+=($!)
+echo "Serving http://127.0.0.1:$PORT/ (Ctrl-C stops)"
+wait -n "${pids[@]}"
