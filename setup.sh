@@ -11,3 +11,4 @@ if [ ${#need[@]} -gt 0 ]; then
   DEBIAN_FRONTEND=noninteractive apt-get install -y "${need[@]}"
 fi
 dotnet restore "$ROOT/tests/Tests.vbproj"
+dotnet restore "$ROOT/stubs/SqlServer/SqlServer.vbproj"

@@ -1,6 +1,8 @@
 #!/usr/bin/env bash
 # Builds the site and serves it in the foreground on http://127.0.0.1:$PORT/ (default 8080):
-# fastcgi-mono-server4 behind nginx. Ctrl-C stops all it started.
+# PostgreSQL (a cluster of its own in the working folder, socket only), the SQL Server stand-in
+# (stubs/SqlServer, port from web.config's connection string), fastcgi-mono-server4 behind nginx.
+# Ctrl-C stops all it started.
 # Settings: PORT (site), FCGI_PORT (mono's FastCGI socket), RUN_DIR (working folder, default ./run).
 set -euo pipefail
 ROOT=$(cd "$(dirname "$0")" && pwd)
@@ -10,6 +12,8 @@ RUN_DIR=${RUN_DIR:-$ROOT/run}
 SITE=$ROOT/src
 
 dotnet build "$SITE/App.vbproj" -nologo -v:q
+dotnet build "$ROOT/stubs/SqlServer/SqlServer.vbproj" -nologo -v:q
+SQL_PORT=$(sed -n 's/.*Data Source=[^,]*,\([0-9]*\);.*/\1/p' "$SITE/web.config")
 
 # The working folder holds the paths the code names (C:\TALVITRALog, c:\wgrlog) under MONO_IOMAP.
 mkdir -p "$RUN_DIR/C:/TALVITRALog" "$RUN_DIR/C:/wgrlog" "$RUN_DIR/nginx"
@@ -17,6 +21,24 @@ mkdir -p "$RUN_DIR/C:/TALVITRALog" "$RUN_DIR/C:/wgrlog" "$RUN_DIR/nginx"
 pids=()
 stop() { trap - INT TERM EXIT; for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; wait 2>/dev/null || true; }
 trap stop INT TERM EXIT
+
+# PostgreSQL runs as its own user, in a cluster kept in the working folder.
+PGBIN=$(ls -d /usr/lib/postgresql/*/bin | sort -V | tail -1)
+PGDIR=$RUN_DIR/postgres
+mkdir -p "$PGDIR"
+chown postgres "$PGDIR"
+[ -f "$PGDIR/data/PG_VERSION" ] || runuser -u postgres -- "$PGBIN/initdb" -D "$PGDIR/data" -A trust -U postgres >/dev/null
+runuser -u postgres -- "$PGBIN/postgres" -D "$PGDIR/data" -c listen_addresses= -c unix_socket_directories="$PGDIR" -c fsync=off > "$PGDIR/postgres.log" 2>&1 &
+pids+=($!)
+until runuser -u postgres -- "$PGBIN/pg_isready" -q -h "$PGDIR"; do sleep 0.5; done
+
+"$ROOT/stubs/SqlServer/bin/SqlServer" --port "$SQL_PORT" --postgres "Host=$PGDIR;Username=postgres" \
+  --database TALVITRAData --schema "$SITE/App_Data/TALVITRAData.sql" > "$RUN_DIR/sqlserver.log" 2>&1 &
+pids+=($!)
+until (exec 3<>"/dev/tcp/127.0.0.1/$SQL_PORT") 2>/dev/null; do
+  kill -0 "${pids[-1]}" 2>/dev/null || { cat "$RUN_DIR/sqlserver.log"; exit 1; }
+  sleep 0.5
+done
 
 cat > "$RUN_DIR/nginx/nginx.conf" <<CONF
 worker_processes 1;

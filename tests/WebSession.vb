@@ -20,8 +20,13 @@ Public Class WebSession
 
     ''' <summary>Posts the current page's form back: its fields, the given values (by the end of the
     ''' control's name) and the button, like a click on it.</summary>
-    Public Function Post(ByVal button As String, Optional ByVal values As Dictionary(Of String, String) = Nothing) As String
+    Public Function Post(ByVal button As String, Optional ByVal values As Dictionary(Of String, String) = Nothing,
+                         Optional ByVal eventTarget As String = Nothing, Optional ByVal eventArgument As String = "") As String
         Dim fields = FormFields()
+        If eventTarget IsNot Nothing Then
+            fields("__EVENTTARGET") = FieldName(eventTarget)
+            fields("__EVENTARGUMENT") = eventArgument
+        End If
         If values IsNot Nothing Then
             For Each pair In values
                 Dim name = FieldName(pair.Key)
@@ -42,6 +47,7 @@ Public Class WebSession
     ''' <summary>The full name of the form control whose name ends with the given id.</summary>
     Public Function FieldName(ByVal id As String) As String
         Dim m = Regex.Match(Html, "name=""([^""]*\$" & Regex.Escape(id) & "|" & Regex.Escape(id) & ")""")
+        If Not m.Success Then m = Regex.Match(Html, "__doPostBack\(&#39;([^&]*\$" & Regex.Escape(id) & ")&#39;")
         Return If(m.Success, m.Groups(1).Value, id)
     End Function
 
