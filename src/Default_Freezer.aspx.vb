@@ -50,7 +50,7 @@ Partial Class Default_Freezer
     Dim BatteryVoltageTripLimit As Integer = 0
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim strConnString As String = Configuration.ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
+        Dim strConnString As String = System.Configuration.ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
         Dim i As Integer
         Dim mystring As String = ""
         Dim NodeID As Integer = 0
@@ -92,7 +92,7 @@ Partial Class Default_Freezer
     ''' first. WTRLastReadings' Above_UCL4 is read only when no excursion row is TRUE.
     ''' </summary>
     Private Sub UpdateAlarmStatus()
-        Dim strConnString As String = Configuration.ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
+        Dim strConnString As String = System.Configuration.ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
         Dim strSQL As String = "SELECT TOP 1 Sitename from SiteSettings"
         Try
 
@@ -304,7 +304,7 @@ Partial Class Default_Freezer
             ' empty, the SQL text is empty and execution throws. The error is logged and the map
             ' stays empty.
             Dim NodeList As List(Of Integer) = globalObject.GetNodeIDListFromDB()
-            Dim strConnString As String = Configuration.ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
+            Dim strConnString As String = System.Configuration.ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
             Dim SqlStr As New StringBuilder()
             Dim NodeID As Integer = 0
 

@@ -12,6 +12,9 @@ Public Class MasterPage
     ''' ("" = always shown), its text and its page.
     ''' </summary>
     Private Shared ReadOnly MenuEntries As String(,) = {
+        {"TALVITRA/WTR", "TALVITRA/WTR", "Default_TALVITRA.aspx"},
+        {"WFM", "WFM", "Default_Freezer.aspx"},
+        {"WSTM", "WSTM", "Default_ST.aspx"},
         {"WSTM", "WSTM Alarm Reset", "AlarmReset_ST.aspx"},
         {"", "Node Data", "NodeData1.aspx"}}
 
