@@ -17,6 +17,11 @@ SQL_PORT=$(sed -n 's/.*Data Source=[^,]*,\([0-9]*\);.*/\1/p' "$SITE/web.config")
 
 # The working folder holds the paths the code names (C:\TALVITRALog, c:\wgrlog) under MONO_IOMAP.
 mkdir -p "$RUN_DIR/C:/TALVITRALog" "$RUN_DIR/C:/wgrlog" "$RUN_DIR/nginx"
+# Admin writes its landing page to "c:\\wgrlog\\default.aspx" (doubled backslashes, which Windows
+# reads as one). Mono does not map that name; with a "c:" folder present it opens the name as it
+# stands, so that name is made a link to C:/wgrlog/default.aspx.
+[ -e "$RUN_DIR/c:" ] || ln -s "C:" "$RUN_DIR/c:"
+[ -L "$RUN_DIR/c:\\\\wgrlog\\\\default.aspx" ] || ln -s "C:/wgrlog/default.aspx" "$RUN_DIR/c:\\\\wgrlog\\\\default.aspx"
 
 pids=()
 stop() { trap - INT TERM EXIT; for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; wait 2>/dev/null || true; }

@@ -159,8 +159,9 @@ Partial Class admin
         FilePath = ListBox1.SelectedItem.Text
 
         ' Only files directly inside C:\TALVITRALog are read. A path in a subfolder or anywhere else is
-        ' ignored silently.
-        Dim logDir As String = Path.GetFullPath("C:\TALVITRALog")
+        ' ignored silently. The folder is taken through GetDirectoryName, as the file's is, so both
+        ' are written alike where the runtime maps Windows paths (Mono).
+        Dim logDir As String = Path.GetDirectoryName(Path.GetFullPath("C:\TALVITRALog\"))
         Dim fullPath As String = Path.GetFullPath(FilePath)
         If Not String.Equals(Path.GetDirectoryName(fullPath), logDir, StringComparison.OrdinalIgnoreCase) Then
             Exit Sub

@@ -48,10 +48,14 @@ Public Class CGlobal
     ''' </summary>
     Public Sub Log(ByVal message As String, ByVal category As String, ByVal moduleName As String)
         Try
+            Dim line As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & vbTab & moduleName & vbTab & message & vbCrLf
             SyncLock LogLock
-                If Not Directory.Exists(LOG_FOLDER) Then Directory.CreateDirectory(LOG_FOLDER)
-                File.AppendAllText(LOG_FOLDER & "\" & category & ".txt",
-                    DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & vbTab & moduleName & vbTab & message & vbCrLf)
+                Try
+                    File.AppendAllText(LOG_FOLDER & "\" & category & ".txt", line)
+                Catch ex As DirectoryNotFoundException
+                    Directory.CreateDirectory(LOG_FOLDER)
+                    File.AppendAllText(LOG_FOLDER & "\" & category & ".txt", line)
+                End Try
             End SyncLock
         Catch ex As Exception
         End Try

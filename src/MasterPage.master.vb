@@ -13,10 +13,24 @@ Public Class MasterPage
     ''' </summary>
     Private Shared ReadOnly MenuEntries As String(,) = {
         {"TALVITRA/WTR", "TALVITRA/WTR", "Default_TALVITRA.aspx"},
+        {"TALVITRA/WTR", "Alarm History", "AlarmHistory.aspx"},
         {"WFM", "WFM", "Default_Freezer.aspx"},
         {"WSTM", "WSTM", "Default_ST.aspx"},
+        {"WSTM", "WSTM Readings Table", "Table_ST.aspx"},
         {"WSTM", "WSTM Alarm Reset", "AlarmReset_ST.aspx"},
-        {"", "Node Data", "NodeData1.aspx"}}
+        {"WBC", "UPS Bank Current", "Table_UPSCurrent.aspx"},
+        {"WBC", "UPS Bank Current Table", "Table_UPSCurrent.2.aspx"},
+        {"", "Node Data", "NodeData1.aspx"},
+        {"", "Admin", "Admin.aspx"}}
+
+    ''' <summary>
+    ''' Mono does not always carry Response.End's abort past a page's Catch block, so a page that
+    ''' has just sent a download would go on to render itself into the file. A response that is no
+    ''' longer HTML is left as the page wrote it.
+    ''' </summary>
+    Protected Overrides Sub Render(ByVal writer As HtmlTextWriter)
+        If Response.ContentType = "text/html" Then MyBase.Render(writer)
+    End Sub
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         UpdateMenu()

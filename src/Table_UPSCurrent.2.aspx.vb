@@ -15,7 +15,7 @@ Partial Class Table_UPSCurrent
     Private SortType As String
     Dim globalObject As CGlobal = New CGlobal
     Dim ModuleName As String = "Table_UPSCurrent.aspx.vb"
-    Dim ConnectionString As String = Configuration.ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
+    Dim ConnectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
     ''' <summary>
     ''' Empty unless the query string supplies DataType; it is passed with every query.
     ''' </summary>

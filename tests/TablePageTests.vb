@@ -1,0 +1,125 @@
+Imports System.Globalization
+
+''' <summary>The history and readings tables: the rows of the chosen nodes in the chosen window, and their exports.</summary>
+Public Class TablePageTests
+
+    Private Shared Function Window(ByVal nodes As String) As Dictionary(Of String, String)
+        Return New Dictionary(Of String, String) From {
+            {"SelectedNodeID_TextBox", nodes}, {"StartDT_TextBox", "3/5/2024"}, {"StartTime_DropDownList", "9:00"},
+            {"EndDT_TextBox", "3/5/2024"}, {"EndTime_DropDownList", "13:00"}}
+    End Function
+
+    Private Shared Function At(ByVal text As String) As DateTime
+        Return DateTime.Parse(text, CultureInfo.InvariantCulture)
+    End Function
+
+    Private Shared Sub AddAlarmHistory()
+        Db.Clear()
+        Db.AddNode(1, 1, "TALVITRA", "Freezer A", -30, -10) : Db.AddNode(2, 2, "WTR", "Freezer B", -30, -10) : Db.AddNode(3, 3, "TALVITRA", "Freezer C", -30, -10)
+        For Each r In {(1, "2024-03-05 10:00", -5D), (1, "2024-03-05 11:00", -20D), (2, "2024-03-05 12:00", -40D), (3, "2024-03-05 10:30", -1D), (1, "2024-03-05 15:00", -2D)}
+            Db.Execute("INSERT INTO dbo.Readings (NodeID, Timestamp, Reading) VALUES (@p0, @p1, @p2)", r.Item1, At(r.Item2), r.Item3)
+            Db.Execute("INSERT INTO dbo.Node_Status_and_Health (NodeID, Timestamp, BatteryStatus) VALUES (@p0, @p1, 77)", r.Item1, At(r.Item2))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AlarmHistoryListsTheExcursionsOfTheChosenNodesAndExportsThem()
+        AddAlarmHistory()
+        Dim web As New WebSession()
+        web.Get("AlarmHistory.aspx")
+        Assert.Contains(">2-Freezer B</option>", web.Html)
+        web.Post("Update_Button", Window("1,2"))
+        Dim timestamps = Text.RegularExpressions.Regex.Matches(web.Html, "<td[^>]*>(3/5/2024 [^<]*)</td>").Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Groups(1).Value).ToArray()
+        Assert.Equal({"3/5/2024 12:00:00 PM", "3/5/2024 10:00:00 AM"}, timestamps)
+        Assert.Equal("-40.00", Row(web.Html, "2", 1)(7))
+        Assert.Equal("TRUE", Row(web.Html, "2", 1)(10))
+
+        web.Post("Export_Button", Window("1,2"))
+        Assert.Contains("AlarmTableHistory_TALVITRA.xls", web.Headers("Content-Disposition"))
+        Dim lines = web.Html.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.StartsWith("Timestamp" & vbTab & "NodeID" & vbTab & "description", lines(0))
+        Assert.Equal(3, lines.Length)
+        Assert.Contains(vbTab & "Freezer B" & vbTab, lines(1))
+    End Sub
+
+    <Fact>
+    Public Sub AnEmptyOrTrailingCommaNodeListClearsTheGrid()
+        AddAlarmHistory()
+        Dim web As New WebSession()
+        web.Get("AlarmHistory.aspx")
+        web.Post("Update_Button", Window("1,2"))
+        Assert.Contains(">Freezer B</td>", web.Html)
+        web.Post("Update_Button", Window("1,2,"))
+        Assert.DoesNotContain(">Freezer B</td>", web.Html)
+        web.Post("Update_Button", Window("1,2"))
+        web.Post("Update_Button", Window(""))
+        Assert.DoesNotContain(">Freezer B</td>", web.Html)
+    End Sub
+
+    <Fact>
+    Public Sub WstmTableListsTheReadingsOfTheChosenDevicesAndExportsThem()
+        Db.Clear(";WSTM")
+        For Each device In {5, 6}
+            Db.Execute("INSERT INTO dbo.DeviceInfo (DeviceID, Name) VALUES (@p0, @p1)", device, "Trap " & device)
+            Db.AddNode(device * 10, device, "WSTM", "Trap " & device)
+        Next
+        For Each r In {(50, "2024-03-05 10:00", 150D), (50, "2024-03-05 11:00", 151D), (60, "2024-03-05 10:30", 160D), (50, "2024-03-06 10:00", 152D)}
+            Db.Execute("INSERT INTO dbo.WTRReadings (NodeID, Timestamp, Reading3) VALUES (@p0, @p1, @p2)", r.Item1, At(r.Item2), r.Item3)
+        Next
+        Dim web As New WebSession()
+        web.Get("Table_ST.aspx")
+        Assert.Contains(">6-Trap 6</option>", web.Html)
+        web.Post("Update_Button", Window("5"))
+        Assert.Equal({"151.0000", "150.0000"}, {Row(web.Html, "3/5/2024 11:00:00 AM", 1)(2), Row(web.Html, "3/5/2024 10:00:00 AM", 1)(2)})
+        Assert.DoesNotContain("160.0000", web.Html)
+        Assert.DoesNotContain("152.0000", web.Html)
+
+        web.Post("Export_Button", Window("5,6"))
+        Assert.Contains("TableHistory_WSTM.xls", web.Headers("Content-Disposition"))
+        Assert.StartsWith("DeviceID" & vbTab & "TimeStamp" & vbTab & "InletTemp", web.Html)
+        Assert.Equal(4, web.Html.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries).Length)
+    End Sub
+
+    Private Shared Sub AddBankCurrents()
+        Db.Clear(";WBC")
+        Db.Execute("INSERT INTO dbo.NodeSettings (NodeID, DeviceID, DeviceDetail, DeviceType, description, Units, LCL, UCL) VALUES " &
+                   "(1, 1, 'UPS', 'UPS', 'Bank 1', 'A', 5, 50), (2, 2, 'UPS', 'UPS', 'Bank 2', 'A', 5, 50)")
+        For Each r In {(1, "2024-03-05 10:00", 60D), (1, "2024-03-05 11:00", 2D), (2, "2024-03-05 12:00", 20D), (2, "2024-03-06 12:00", 21D)}
+            Db.Execute("INSERT INTO dbo.WTRReadings (NodeID, Timestamp, Reading1) VALUES (@p0, @p1, @p2)", r.Item1, At(r.Item2), r.Item3)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub BankCurrentTableShowsTheLimitStatusAndExportsIt()
+        AddBankCurrents()
+        Dim web As New WebSession()
+        web.Get("Table_UPSCurrent.aspx")
+        web.Post("Update_Button", Window("1,2"))
+        Assert.Equal({"1", "3/5/2024 10:00:00 AM", "60.0000", "Bank 1", "Upper Ctrl Limit"}, Row(web.Html, "3/5/2024 10:00:00 AM", 1))
+        Assert.Equal("Lower Ctrl Limit", Row(web.Html, "3/5/2024 11:00:00 AM", 1)(4))
+        Assert.Equal("", Row(web.Html, "3/5/2024 12:00:00 PM", 1)(4))
+        Assert.DoesNotContain("21.0000", web.Html)
+
+        web.Post("Export_Button", Window("1,2"))
+        Assert.Contains("UPSCurrentTableHistory.xls", web.Headers("Content-Disposition"))
+        Assert.StartsWith("NodeID" & vbTab & "TimeStamp" & vbTab & "Bank Current(A)" & vbTab & "Description" & vbTab & "Bank Current(A)Status", web.Html)
+        Assert.Contains("Upper Ctrl Limit", web.Html)
+    End Sub
+
+    <Fact>
+    Public Sub BankCurrentTableOfTheDataTypePageListsAndExportsTheRows()
+        AddBankCurrents()
+        Dim web As New WebSession()
+        web.Get("Table_UPSCurrent.2.aspx?DataType=WBC")
+        Assert.Contains(">2-Bank 2</option>", web.Html)
+        web.Post("Update_Button", Window("2"))
+        Assert.Equal({"2", "3/5/2024 12:00:00 PM", "20.0000", "Bank 2"}, Row(web.Html, "3/5/2024 12:00:00 PM", 1))
+        Assert.DoesNotContain("60.0000", web.Html)
+
+        web.Post("Export_Button", Window("1,2"))
+        Assert.Contains("UPSCurrentTableHistory.xls", web.Headers("Content-Disposition"))
+        Assert.StartsWith("NodeID" & vbTab & "TimeStamp" & vbTab & "Bank Current(A)" & vbTab & "Description", web.Html)
+        Assert.Equal(4, web.Html.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries).Length)
+    End Sub
+
+End Class
