@@ -18,6 +18,8 @@ Public Class MasterPage
         {"WSTM", "WSTM", "Default_ST.aspx"},
         {"WSTM", "WSTM Readings Table", "Table_ST.aspx"},
         {"WSTM", "WSTM Alarm Reset", "AlarmReset_ST.aspx"},
+        {"WSTM", "WSTM Packet Graph", "WSTM_PACKET_Reading_Graph.aspx"},
+        {"WBC", "UPS Bank Current Graph", "Graph_UPSCurrent.aspx"},
         {"WBC", "UPS Bank Current", "Table_UPSCurrent.aspx"},
         {"WBC", "UPS Bank Current Table", "Table_UPSCurrent.2.aspx"},
         {"", "Node Data", "NodeData1.aspx"},
