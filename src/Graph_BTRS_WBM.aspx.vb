@@ -796,7 +796,7 @@ Partial Public Class Graph_BTRS_WBM
 
     Private Function GetTotalRowCount(ByVal NodeID As Integer, ByVal STDatetime As String, ByVal EndDatetime As String) As Integer
         Dim TotalNodes As Integer = 0
-        Dim seriesQuery As New Text.StringBuilder
+        Dim seriesQuery As New System.Text.StringBuilder
         Dim queryFilter As String = ""
         Dim NodeIDListCol As New List(Of Integer)
 
