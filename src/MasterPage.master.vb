@@ -20,6 +20,7 @@ Public Class MasterPage
         {"WSTM", "WSTM Alarm Reset", "AlarmReset_ST.aspx"},
         {"WFM", "WFM Packet Graph", "Graph_Diagnostic_WFM.aspx"},
         {"WSTM", "WSTM Packet Graph", "WSTM_PACKET_Reading_Graph.aspx"},
+        {"WBM", "WBM", "Default_UPS.aspx"},
         {"WBM", "WBM Packet Graph", "Graph_Diagnostic_UPS.aspx"},
         {"WBM", "WBM Sequence/RSSI Graph", "Graph_BTRS_WBM.aspx"},
         {"WBC", "UPS Bank Current Graph", "Graph_UPSCurrent.aspx"},

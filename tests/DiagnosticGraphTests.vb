@@ -55,6 +55,10 @@ Public Class DiagnosticGraphTests
         Assert.Contains("WBMGraphData.xls", web.Headers("Content-Disposition"))
         Assert.Contains("Voltage(mV)" & vbTab & "Temperature(C)" & vbTab & "Resistance(mOhms)", web.Html)
         Assert.Contains("2300", web.Html)
+
+        ' The WBM landing page Admin names lists each battery's latest reading.
+        web.Get("Default_UPS.aspx")
+        Assert.Contains("<td>13</td><td>UPS1_Bank2_Bat1</td><td>03/05/2024 11:00:00</td><td>2300.0000</td>", web.Html)
     End Sub
 
     Private Shared Sub AddFreezers()
