@@ -4,6 +4,7 @@ Imports System.Text.RegularExpressions
 ''' <summary>The graph pages: one series per chosen node drawn from the rows, the export, the report picture.</summary>
 Public Class GraphPageTests
 
+    ''' <summary>The form values of a node list and a window from 9:00 to 13:00 (tooltips on, where the page has them).</summary>
     Public Shared Function Window(ByVal nodes As String, Optional ByVal startDay As String = "3/5/2024", Optional ByVal endDay As String = "3/5/2024") As Dictionary(Of String, String)
         Return New Dictionary(Of String, String) From {
             {"SelectedNodeID_TextBox", nodes}, {"StartDT_TextBox", startDay}, {"StartTime_DropDownList", "9:00"},

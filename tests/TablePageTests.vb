@@ -3,12 +3,6 @@ Imports System.Globalization
 ''' <summary>The history and readings tables: the rows of the chosen nodes in the chosen window, and their exports.</summary>
 Public Class TablePageTests
 
-    Private Shared Function Window(ByVal nodes As String) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {
-            {"SelectedNodeID_TextBox", nodes}, {"StartDT_TextBox", "3/5/2024"}, {"StartTime_DropDownList", "9:00"},
-            {"EndDT_TextBox", "3/5/2024"}, {"EndTime_DropDownList", "13:00"}}
-    End Function
-
     Private Shared Function At(ByVal text As String) As DateTime
         Return DateTime.Parse(text, CultureInfo.InvariantCulture)
     End Function
@@ -28,13 +22,13 @@ Public Class TablePageTests
         Dim web As New WebSession()
         web.Get("AlarmHistory.aspx")
         Assert.Contains(">2-Freezer B</option>", web.Html)
-        web.Post("Update_Button", Window("1,2"))
+        web.Post("Update_Button", GraphPageTests.Window("1,2"))
         Dim timestamps = Text.RegularExpressions.Regex.Matches(web.Html, "<td[^>]*>(3/5/2024 [^<]*)</td>").Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Groups(1).Value).ToArray()
         Assert.Equal({"3/5/2024 12:00:00 PM", "3/5/2024 10:00:00 AM"}, timestamps)
         Assert.Equal("-40.00", Row(web.Html, "2", 1)(7))
         Assert.Equal("TRUE", Row(web.Html, "2", 1)(10))
 
-        web.Post("Export_Button", Window("1,2"))
+        web.Post("Export_Button", GraphPageTests.Window("1,2"))
         Assert.Contains("AlarmTableHistory_TALVITRA.xls", web.Headers("Content-Disposition"))
         Dim lines = web.Html.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
         Assert.StartsWith("Timestamp" & vbTab & "NodeID" & vbTab & "description", lines(0))
@@ -47,12 +41,12 @@ Public Class TablePageTests
         AddAlarmHistory()
         Dim web As New WebSession()
         web.Get("AlarmHistory.aspx")
-        web.Post("Update_Button", Window("1,2"))
+        web.Post("Update_Button", GraphPageTests.Window("1,2"))
         Assert.Contains(">Freezer B</td>", web.Html)
-        web.Post("Update_Button", Window("1,2,"))
+        web.Post("Update_Button", GraphPageTests.Window("1,2,"))
         Assert.DoesNotContain(">Freezer B</td>", web.Html)
-        web.Post("Update_Button", Window("1,2"))
-        web.Post("Update_Button", Window(""))
+        web.Post("Update_Button", GraphPageTests.Window("1,2"))
+        web.Post("Update_Button", GraphPageTests.Window(""))
         Assert.DoesNotContain(">Freezer B</td>", web.Html)
     End Sub
 
@@ -69,12 +63,12 @@ Public Class TablePageTests
         Dim web As New WebSession()
         web.Get("Table_ST.aspx")
         Assert.Contains(">6-Trap 6</option>", web.Html)
-        web.Post("Update_Button", Window("5"))
+        web.Post("Update_Button", GraphPageTests.Window("5"))
         Assert.Equal({"151.0000", "150.0000"}, {Row(web.Html, "3/5/2024 11:00:00 AM", 1)(2), Row(web.Html, "3/5/2024 10:00:00 AM", 1)(2)})
         Assert.DoesNotContain("160.0000", web.Html)
         Assert.DoesNotContain("152.0000", web.Html)
 
-        web.Post("Export_Button", Window("5,6"))
+        web.Post("Export_Button", GraphPageTests.Window("5,6"))
         Assert.Contains("TableHistory_WSTM.xls", web.Headers("Content-Disposition"))
         Assert.StartsWith("DeviceID" & vbTab & "TimeStamp" & vbTab & "InletTemp", web.Html)
         Assert.Equal(4, web.Html.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries).Length)
@@ -94,13 +88,13 @@ Public Class TablePageTests
         AddBankCurrents()
         Dim web As New WebSession()
         web.Get("Table_UPSCurrent.aspx")
-        web.Post("Update_Button", Window("1,2"))
+        web.Post("Update_Button", GraphPageTests.Window("1,2"))
         Assert.Equal({"1", "3/5/2024 10:00:00 AM", "60.0000", "Bank 1", "Upper Ctrl Limit"}, Row(web.Html, "3/5/2024 10:00:00 AM", 1))
         Assert.Equal("Lower Ctrl Limit", Row(web.Html, "3/5/2024 11:00:00 AM", 1)(4))
         Assert.Equal("", Row(web.Html, "3/5/2024 12:00:00 PM", 1)(4))
         Assert.DoesNotContain("21.0000", web.Html)
 
-        web.Post("Export_Button", Window("1,2"))
+        web.Post("Export_Button", GraphPageTests.Window("1,2"))
         Assert.Contains("UPSCurrentTableHistory.xls", web.Headers("Content-Disposition"))
         Assert.StartsWith("NodeID" & vbTab & "TimeStamp" & vbTab & "Bank Current(A)" & vbTab & "Description" & vbTab & "Bank Current(A)Status", web.Html)
         Assert.Contains("Upper Ctrl Limit", web.Html)
@@ -112,11 +106,11 @@ Public Class TablePageTests
         Dim web As New WebSession()
         web.Get("Table_UPSCurrent.2.aspx?DataType=WBC")
         Assert.Contains(">2-Bank 2</option>", web.Html)
-        web.Post("Update_Button", Window("2"))
+        web.Post("Update_Button", GraphPageTests.Window("2"))
         Assert.Equal({"2", "3/5/2024 12:00:00 PM", "20.0000", "Bank 2"}, Row(web.Html, "3/5/2024 12:00:00 PM", 1))
         Assert.DoesNotContain("60.0000", web.Html)
 
-        web.Post("Export_Button", Window("1,2"))
+        web.Post("Export_Button", GraphPageTests.Window("1,2"))
         Assert.Contains("UPSCurrentTableHistory.xls", web.Headers("Content-Disposition"))
         Assert.StartsWith("NodeID" & vbTab & "TimeStamp" & vbTab & "Bank Current(A)" & vbTab & "Description", web.Html)
         Assert.Equal(4, web.Html.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries).Length)
