@@ -265,8 +265,7 @@ Public Module TSql
     ''' The spelling the T-SQL gives a result column that PostgreSQL names in lower case: the last
     ''' spelling in the statement's first select list, else any in the statement, else the known one.
     ''' </summary>
-    Public Function Spelling(name As String, sql As String, known As Dictionary(Of String, String)) As String
-        Dim tokens = Tokenize(sql)
+    Public Function Spelling(name As String, tokens As List(Of Token), known As Dictionary(Of String, String)) As String
         Dim inList = False
         Dim found As String = Nothing
         Dim anywhere As String = Nothing

@@ -226,12 +226,13 @@ Public Class TdsConnection
             rows.Add(row)
         End While
         Dim kinds(columns - 1) As ColumnType
+        Dim tokens = TSql.Tokenize(sql)
         w.Byte(&H81) : w.U16(columns)
         For c = 0 To columns - 1
             kinds(c) = ColumnType.Of(reader.GetFieldType(c), rows, c)
             w.Int(0) : w.U16(1)
             kinds(c).WriteTypeInfo(w)
-            w.BVarChar(TSql.Spelling(reader.GetName(c), sql, database.Spellings))
+            w.BVarChar(TSql.Spelling(reader.GetName(c), tokens, database.Spellings))
         Next
         For Each row In rows
             w.Byte(&HD1)
