@@ -347,6 +347,10 @@ Namespace Syncfusion.Web.UI.WebControls.Chart
             If list.Count = 0 Then Return New MinMaxInfo(0, 1, 0.1)
             Dim min = list.Min(), max = list.Max()
             If max = min Then min -= 1 : max += 1
+            ' A little room above and below, so lines at the extremes stay off the frame.
+            Dim pad = (max - min) * 0.05
+            If axis.ValueType <> ChartValueType.Logarithmic OrElse min - pad > 0 Then min -= pad
+            max += pad
             Return New MinMaxInfo(min, max, (max - min) / 10)
         End Function
 
