@@ -15,10 +15,23 @@ for i in $(seq 1 120); do
   sleep 1
 done
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
-(cd "$ROOT/tests/bin" && MONO_IOMAP=all RUN_DIR="$RUN_DIR" mono "$runner" Tests.dll -noshadow -parallel none) | tee "$RUN_DIR/xunit.txt"
-summary=$(grep -E "Total: [0-9]+" "$RUN_DIR/xunit.txt" | tail -1)
-total=$(sed -E 's/.*Total: ([0-9]+).*/\1/' <<<"$summary"); failed=$(sed -E 's/.*Failed: ([0-9]+).*/\1/' <<<"$summary")
-errors=$(sed -E 's/.*Errors: ([0-9]+).*/\1/' <<<"$summary")
-[ -n "$total" ] || { echo "0 passed, 1 failed"; exit 1; }
-echo "$((total - failed)) passed, $((failed + errors)) failed"
-[ "$failed" = 0 ] && [ "$errors" = 0 ]
+out="$RUN_DIR/xunit.txt"
+(cd "$ROOT/tests/bin" && MONO_IOMAP=all RUN_DIR="$RUN_DIR" exec mono "$runner" Tests.dll -noshadow -parallel none -teamcity) > "$out" 2>&1 &
+xunit=$!
+# Mono can leave the runner spinning while it unloads the tests' app domain after the last test;
+# every result is out by then, so the runner gets a short while to exit and is ended after that.
+done_line="testSuiteFinished.*name='[^']*Tests.dll'"
+for i in $(seq 1 900); do
+  kill -0 $xunit 2>/dev/null || break
+  if grep -q "$done_line" "$out"; then
+    for j in $(seq 1 20); do kill -0 $xunit 2>/dev/null && sleep 1; done
+    break
+  fi
+  sleep 1
+done
+kill -9 $xunit 2>/dev/null; wait $xunit 2>/dev/null
+grep -v -E "^##teamcity\[test(Started|Finished|SuiteStarted|SuiteFinished) " "$out"
+finished=$(grep -c "^##teamcity\[testFinished " "$out"); failed=$(grep -c "^##teamcity\[testFailed " "$out")
+if [ "$finished" = 0 ] || ! grep -q "$done_line" "$out"; then echo "0 passed, 1 failed"; exit 1; fi
+echo "$((finished - failed)) passed, $failed failed"
+[ "$failed" = 0 ]
