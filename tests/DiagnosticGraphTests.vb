@@ -28,6 +28,8 @@ Public Class DiagnosticGraphTests
         web.Post("Add_Button", GraphPageTests.Window("11,12"))
         Assert.Equal("WBM Node Sequence/RSSI Status Graph: 12-UPS1_Bank1_Bat2_Sequence, 11-UPS1_Bank1_Bat1_Sequence, 12-UPS1_Bank1_Bat2_RSSI, 11-UPS1_Bank1_Bat1_RSSI",
                      GraphPageTests.ChartText(web.Html))
+        web.Get("Graph_BTRS_WBM.aspx?CR=1&SID=1&NID=13&SD=3/5/2024&ED=3/6/2024")
+        Assert.Equal("WBM Node Sequence/RSSI Status Graph: 13-UPS1_Bank2_Bat1_Sequence, 13-UPS1_Bank2_Bat1_RSSI", GraphPageTests.ChartText(web.Html))
     End Sub
 
     <Fact>

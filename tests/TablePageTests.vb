@@ -37,6 +37,25 @@ Public Class TablePageTests
     End Sub
 
     <Fact>
+    Public Sub NodesAndDaysArePickedFromTheListTheCheckBoxAndTheMenu()
+        AddAlarmHistory()
+        Dim web As New WebSession()
+        web.Get("AlarmHistory.aspx")
+        web.Post(Nothing, New Dictionary(Of String, String) From {{"StartNodeID_DropDownList", "2-Freezer B"}}, "StartNodeID_DropDownList")
+        Assert.Contains("value=""2""", web.Html)
+        web.Post(Nothing, New Dictionary(Of String, String) From {{"StartNodeID_DropDownList", "3-Freezer C"}}, "StartNodeID_DropDownList")
+        Assert.Contains("value=""2,3""", web.Html)
+        ' The Add button appends the chosen node without looking for it in the list.
+        web.Post("AddNode_Button")
+        Assert.Contains("value=""2,3,3""", web.Html)
+        web.Post(Nothing, New Dictionary(Of String, String) From {{"AllNodes_CheckBox", "on"}}, "AllNodes_CheckBox")
+        Assert.Contains("value=""1,2,3""", web.Html)
+        ' The menu posts the index of its item; the second is "7" days.
+        web.Post(Nothing, New Dictionary(Of String, String) From {{"EndDT_TextBox", "3/12/2024"}}, "Menu1", "1")
+        Assert.Contains("value=""3/5/2024""", web.Html)
+    End Sub
+
+    <Fact>
     Public Sub AnEmptyOrTrailingCommaNodeListClearsTheGrid()
         AddAlarmHistory()
         Dim web As New WebSession()
