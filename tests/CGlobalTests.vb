@@ -1,4 +1,3 @@
-Imports System.Globalization
 Imports System.Threading
 
 ''' <summary>The rules of CGlobal that the pages rest on, called as the pages call them.</summary>
@@ -59,9 +58,7 @@ Public Class CGlobalTests
         Db.Clear()
         Db.Execute("INSERT INTO dbo.NodeSettings (NodeID, DeviceID, DeviceDetail, DeviceType, description, Units, LCL, UCL) VALUES " &
                    "(1, 1, 'UPS', 'UPS', 'Bank 1', 'A', 0, 50), (2, 2, 'UPS', 'UPS', 'Bank 2', 'A', 0, 50)")
-        For Each r In {(1, "2024-03-05 10:00", 11.5D), (2, "2024-03-05 11:00", 22.5D), (1, "2024-03-05 12:00", 33.5D), (2, "2024-03-07 10:00", 44.5D)}
-            Db.Execute("INSERT INTO dbo.WTRReadings (NodeID, Timestamp, Reading1) VALUES (@p0, @p1, @p2)", r.Item1, DateTime.Parse(r.Item2, CultureInfo.InvariantCulture), r.Item3)
-        Next
+        Db.AddRows("WTRReadings", "Reading1", (1, "2024-03-05 10:00", 11.5D), (2, "2024-03-05 11:00", 22.5D), (1, "2024-03-05 12:00", 33.5D), (2, "2024-03-07 10:00", 44.5D))
         Dim table = New CGlobal().GetDataForGraph_WBC("2,1,", "3/5/2024 9:00:00 AM", "3/5/2024 1:00:00 PM", "")
         Assert.Equal({"TimeStamp", "Reading", "Description", "NodeID"}, table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
         Assert.Equal({11.5D, 22.5D, 33.5D}, table.Rows.Cast(Of DataRow).Select(Function(r) CDec(r(1))))

@@ -37,6 +37,13 @@ Public Module Db
         Execute("UPDATE dbo.SiteSettings SET Modem_PhoneNum = @p0", deviceList)
     End Sub
 
+    ''' <summary>Rows of (NodeID, invariant timestamp text, value) into a table's NodeID, Timestamp and the given column.</summary>
+    Public Sub AddRows(ByVal table As String, ByVal column As String, ParamArray rows() As (Integer, String, Decimal))
+        For Each r In rows
+            Execute("INSERT INTO dbo." & table & " (NodeID, Timestamp, " & column & ") VALUES (@p0, @p1, @p2)", r.Item1, DateTime.Parse(r.Item2, Globalization.CultureInfo.InvariantCulture), r.Item3)
+        Next
+    End Sub
+
     Public Sub AddNode(ByVal nodeId As Integer, ByVal deviceId As Integer, ByVal deviceDetail As String, ByVal description As String,
                        Optional ByVal lcl As Decimal = 0, Optional ByVal ucl As Decimal = 100)
         Execute("INSERT INTO dbo.NodeSettings (NodeID, DeviceID, DeviceDetail, description, LCL, UCL) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",

@@ -1,4 +1,3 @@
-Imports System.Globalization
 Imports System.Text.RegularExpressions
 
 ''' <summary>The graph pages: one series per chosen node drawn from the rows, the export, the report picture.</summary>
@@ -21,17 +20,11 @@ Public Class GraphPageTests
         Return Regex.Matches(html, "<area [^>]*title=""([^""]*)""").Cast(Of Match).Select(Function(m) Net.WebUtility.HtmlDecode(m.Groups(1).Value)).ToArray()
     End Function
 
-    Public Shared Sub AddRows(ByVal table As String, ByVal column As String, ParamArray rows() As (Integer, String, Decimal))
-        For Each r In rows
-            Db.Execute("INSERT INTO dbo." & table & " (NodeID, Timestamp, " & column & ") VALUES (@p0, @p1, @p2)", r.Item1, DateTime.Parse(r.Item2, CultureInfo.InvariantCulture), r.Item3)
-        Next
-    End Sub
-
     Private Shared Sub AddBankCurrents()
         Db.Clear(";WBC")
         Db.Execute("INSERT INTO dbo.NodeSettings (NodeID, DeviceID, DeviceDetail, DeviceType, description, Units) VALUES " &
                    "(1, 1, 'UPS', 'UPS', 'Bank 1', 'A'), (2, 2, 'UPS', 'UPS', 'Bank 2', 'A'), (3, 3, 'UPS', 'UPS', 'Bank 3', 'A')")
-        AddRows("WTRReadings", "Reading1", (1, "2024-03-05 10:00", 11.5D), (1, "2024-03-05 11:00", 12.5D), (2, "2024-03-05 10:30", 21.5D),
+        Db.AddRows("WTRReadings", "Reading1", (1, "2024-03-05 10:00", 11.5D), (1, "2024-03-05 11:00", 12.5D), (2, "2024-03-05 10:30", 21.5D),
                 (3, "2024-03-05 10:30", 31.5D), (2, "2024-03-06 10:30", 99D))
     End Sub
 
@@ -84,7 +77,7 @@ Public Class GraphPageTests
             Db.Execute("INSERT INTO dbo.DeviceInfo (DeviceID, Name) VALUES (@p0, @p1)", device, "Trap " & device)
             Db.AddNode(device * 10, device, "WSTM", "Trap " & device)
         Next
-        AddRows("WTRReadings", "Reading3", (50, "2024-03-05 10:00", 150D), (50, "2024-03-05 11:00", 151D), (60, "2024-03-05 10:30", 160D), (70, "2024-03-05 10:30", 170D))
+        Db.AddRows("WTRReadings", "Reading3", (50, "2024-03-05 10:00", 150D), (50, "2024-03-05 11:00", 151D), (60, "2024-03-05 10:30", 160D), (70, "2024-03-05 10:30", 170D))
     End Sub
 
     <Fact>

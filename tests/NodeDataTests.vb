@@ -4,10 +4,7 @@ Public Class NodeDataTests
     Public Sub ListsAndExportsTheRowsOfANodeRangeAndTimeRange()
         Db.Clear()
         Db.AddNode(1, 1, "TALVITRA", "A") : Db.AddNode(2, 2, "TALVITRA", "B") : Db.AddNode(3, 3, "TALVITRA", "C")
-        Dim rows = {(1, "3/5/2024 10:00:00", 11.25D), (2, "3/5/2024 12:00:00", 22.5D), (3, "3/5/2024 11:00:00", 33.75D), (1, "3/6/2024 10:00:00", 44D)}
-        For Each r In rows
-            Db.Execute("INSERT INTO dbo.Readings (NodeID, Timestamp, Reading) VALUES (@p0, @p1, @p2)", r.Item1, DateTime.Parse(r.Item2, Globalization.CultureInfo.InvariantCulture), r.Item3)
-        Next
+        Db.AddRows("Readings", "Reading", (1, "3/5/2024 10:00:00", 11.25D), (2, "3/5/2024 12:00:00", 22.5D), (3, "3/5/2024 11:00:00", 33.75D), (1, "3/6/2024 10:00:00", 44D))
         Dim web As New WebSession()
         web.Get("NodeData1.aspx")
         Dim range = New Dictionary(Of String, String) From {

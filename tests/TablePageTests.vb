@@ -76,9 +76,7 @@ Public Class TablePageTests
             Db.Execute("INSERT INTO dbo.DeviceInfo (DeviceID, Name) VALUES (@p0, @p1)", device, "Trap " & device)
             Db.AddNode(device * 10, device, "WSTM", "Trap " & device)
         Next
-        For Each r In {(50, "2024-03-05 10:00", 150D), (50, "2024-03-05 11:00", 151D), (60, "2024-03-05 10:30", 160D), (50, "2024-03-06 10:00", 152D)}
-            Db.Execute("INSERT INTO dbo.WTRReadings (NodeID, Timestamp, Reading3) VALUES (@p0, @p1, @p2)", r.Item1, At(r.Item2), r.Item3)
-        Next
+        Db.AddRows("WTRReadings", "Reading3", (50, "2024-03-05 10:00", 150D), (50, "2024-03-05 11:00", 151D), (60, "2024-03-05 10:30", 160D), (50, "2024-03-06 10:00", 152D))
         Dim web As New WebSession()
         web.Get("Table_ST.aspx")
         Assert.Contains(">6-Trap 6</option>", web.Html)
@@ -97,9 +95,7 @@ Public Class TablePageTests
         Db.Clear(";WBC")
         Db.Execute("INSERT INTO dbo.NodeSettings (NodeID, DeviceID, DeviceDetail, DeviceType, description, Units, LCL, UCL) VALUES " &
                    "(1, 1, 'UPS', 'UPS', 'Bank 1', 'A', 5, 50), (2, 2, 'UPS', 'UPS', 'Bank 2', 'A', 5, 50)")
-        For Each r In {(1, "2024-03-05 10:00", 60D), (1, "2024-03-05 11:00", 2D), (2, "2024-03-05 12:00", 20D), (2, "2024-03-06 12:00", 21D)}
-            Db.Execute("INSERT INTO dbo.WTRReadings (NodeID, Timestamp, Reading1) VALUES (@p0, @p1, @p2)", r.Item1, At(r.Item2), r.Item3)
-        Next
+        Db.AddRows("WTRReadings", "Reading1", (1, "2024-03-05 10:00", 60D), (1, "2024-03-05 11:00", 2D), (2, "2024-03-05 12:00", 20D), (2, "2024-03-06 12:00", 21D))
     End Sub
 
     <Fact>
