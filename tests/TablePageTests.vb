@@ -16,6 +16,10 @@ Public Class TablePageTests
         Next
     End Sub
 
+    Private Shared Function Timestamps(ByVal html As String) As String()
+        Return Text.RegularExpressions.Regex.Matches(html, "<td[^>]*>(3/5/2024 [^<]*)</td>").Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Groups(1).Value).ToArray()
+    End Function
+
     <Fact>
     Public Sub AlarmHistoryListsTheExcursionsOfTheChosenNodesAndExportsThem()
         AddAlarmHistory()
@@ -23,8 +27,7 @@ Public Class TablePageTests
         web.Get("AlarmHistory.aspx")
         Assert.Contains(">2-Freezer B</option>", web.Html)
         web.Post("Update_Button", GraphPageTests.Window("1,2"))
-        Dim timestamps = Text.RegularExpressions.Regex.Matches(web.Html, "<td[^>]*>(3/5/2024 [^<]*)</td>").Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Groups(1).Value).ToArray()
-        Assert.Equal({"3/5/2024 12:00:00 PM", "3/5/2024 10:00:00 AM"}, timestamps)
+        Assert.Equal({"3/5/2024 12:00:00 PM", "3/5/2024 10:00:00 AM"}, Timestamps(web.Html))
         Assert.Equal("-40.00", Row(web.Html, "2", 1)(7))
         Assert.Equal("TRUE", Row(web.Html, "2", 1)(10))
 
@@ -53,6 +56,9 @@ Public Class TablePageTests
         ' The menu posts the index of its item; the second is "7" days.
         web.Post(Nothing, New Dictionary(Of String, String) From {{"EndDT_TextBox", "3/12/2024"}}, "Menu1", "1")
         Assert.Contains("value=""3/5/2024""", web.Html)
+        ' A start typed after the click un-selects the day count, and Update lists the new window.
+        web.Post("Update_Button", GraphPageTests.Window("1,2,3", "3/4/2024"))
+        Assert.Equal({"3/5/2024 12:00:00 PM", "3/5/2024 10:30:00 AM", "3/5/2024 10:00:00 AM"}, Timestamps(web.Html))
     End Sub
 
     <Fact>
