@@ -52,6 +52,8 @@ error_log $RUN_DIR/nginx/error.log;
 events { worker_connections 64; }
 http {
   access_log $RUN_DIR/nginx/access.log;
+  # A postback carries the page's view state; take what ASP.NET takes (maxRequestLength, 4 MB).
+  client_max_body_size 4m;
   client_body_temp_path $RUN_DIR/nginx/body;
   fastcgi_temp_path $RUN_DIR/nginx/fastcgi;
   proxy_temp_path $RUN_DIR/nginx/proxy;

@@ -95,6 +95,19 @@ Public Class TablePageTests
         Assert.Contains("TableHistory_WSTM.xls", web.Headers("Content-Disposition"))
         Assert.StartsWith("DeviceID" & vbTab & "TimeStamp" & vbTab & "InletTemp", web.Html)
         Assert.Equal(4, web.Html.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries).Length)
+
+        ' A month of both devices, a reading every 10 minutes (4,266 of each from 4/1 9:00 on):
+        ' the page that lists them posts back to Export and to a further Update.
+        Db.AddRows("WTRReadings", "Reading3", Enumerable.Range(0, 2 * 30 * 144).Select(Function(i) (50 + 10 * (i Mod 2), At("2024-04-01").AddMinutes(10 * (i \ 2)).ToString("s"), 150D)).ToArray())
+        web.Get("Table_ST.aspx")
+        web.Post("Update_Button", GraphPageTests.Window("5,6", "4/1/2024", "5/1/2024"))
+        Dim page = web.Html
+        Assert.Equal(2 * 4266, Text.RegularExpressions.Regex.Matches(page, "<tr><td").Count)
+        web.Post("Export_Button", GraphPageTests.Window("5,6", "4/1/2024", "5/1/2024"))
+        Assert.Equal(1 + 2 * 4266, web.Html.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries).Length)
+        web.Html = page
+        web.Post("Update_Button", GraphPageTests.Window("5,6", "4/2/2024", "4/2/2024"))
+        Assert.Equal(2 * 25, Text.RegularExpressions.Regex.Matches(web.Html, "<tr><td").Count)
     End Sub
 
     Private Shared Sub AddBankCurrents()

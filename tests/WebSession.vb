@@ -40,7 +40,7 @@ Public Class WebSession
         End If
         Dim action = Regex.Match(Html, "<form[^>]*action=""([^""]*)""").Groups(1).Value
         Dim target = New Uri(New Uri(Url), WebUtility.HtmlDecode(action)).ToString()
-        Dim body = String.Join("&", fields.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))
+        Dim body = String.Join("&", fields.Select(Function(f) WebUtility.UrlEncode(f.Key) & "=" & WebUtility.UrlEncode(f.Value)))
         Return Send("POST", target, body)
     End Function
 

@@ -217,14 +217,14 @@ Namespace Syncfusion.Web.UI.WebControls.Grid.Grouping
 
         ' The bound rows and the layout set on the first request go with the page's view state.
         Protected Overrides Function SaveViewState() As Object
-            Return New Object() {MyBase.SaveViewState(), If(String.IsNullOrEmpty(DataSourceID), table, Nothing),
+            Return New Object() {MyBase.SaveViewState(), If(String.IsNullOrEmpty(DataSourceID), SaveTable(table), Nothing),
                                  TableDescriptor.VisibleColumns.Names?.ToArray(), TableDescriptor.Columns.Formats, Appearance.AnyCell.WrapText, PageSize, CurrentPage}
         End Function
 
         Protected Overrides Sub LoadViewState(savedState As Object)
             Dim state = DirectCast(savedState, Object())
             MyBase.LoadViewState(state(0))
-            If table Is Nothing Then table = DirectCast(state(1), DataTable)
+            If table Is Nothing Then table = LoadTable(state(1))
             Dim names = DirectCast(state(2), String())
             If names IsNot Nothing Then TableDescriptor.VisibleColumns.Names = names.ToList()
             For Each pair In DirectCast(state(3), Dictionary(Of String, String))
@@ -234,6 +234,29 @@ Namespace Syncfusion.Web.UI.WebControls.Grid.Grouping
             PageSize = CInt(state(5))
             CurrentPage = CInt(state(6))
         End Sub
+
+        ' The rows are kept as their plain values (nulls as Nothing), which the view state writes far
+        ' more compactly than a serialized DataTable; the columns keep their names and types.
+        Private Shared Function SaveTable(table As DataTable) As Object
+            If table Is Nothing Then Return Nothing
+            Return New Object() {table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray(),
+                                 table.Columns.Cast(Of DataColumn).Select(Function(c) c.DataType).ToArray(),
+                                 table.Rows.Cast(Of DataRow).Select(Function(r) r.ItemArray.Select(Function(v) If(Convert.IsDBNull(v), Nothing, v)).ToArray()).ToArray()}
+        End Function
+
+        Private Shared Function LoadTable(state As Object) As DataTable
+            If state Is Nothing Then Return Nothing
+            Dim parts = DirectCast(state, Object())
+            Dim names = DirectCast(parts(0), String()), types = DirectCast(parts(1), Type())
+            Dim table As New DataTable()
+            For i = 0 To names.Length - 1
+                table.Columns.Add(names(i), types(i))
+            Next
+            For Each values As Object() In DirectCast(parts(2), Object()())
+                table.Rows.Add(values)
+            Next
+            Return table
+        End Function
 
         Protected Overrides Sub OnPreRender(e As EventArgs)
             MyBase.OnPreRender(e)
