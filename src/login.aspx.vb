@@ -15,8 +15,10 @@ Public Class login
             Exit Sub
         End If
         FormsAuthentication.SetAuthCookie(UserName_TextBox.Text, False)
-        ' The pages send their own absolute URL, not encoded, as ReturnUrl.
-        Dim returnUrl As String = Request.QueryString("ReturnUrl")
+        ' The pages send their own absolute URL, not encoded, as ReturnUrl: all that follows
+        ' "ReturnUrl=" in the query as sent is that URL, its own parameters included.
+        Dim at As Integer = Request.RawUrl.IndexOf("ReturnUrl=", StringComparison.OrdinalIgnoreCase)
+        Dim returnUrl As String = If(at < 0, "", Request.RawUrl.Substring(at + "ReturnUrl=".Length))
         If String.IsNullOrEmpty(returnUrl) Then returnUrl = FormsAuthentication.DefaultUrl
         Response.Redirect(returnUrl)
     End Sub
