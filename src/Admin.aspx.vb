@@ -144,8 +144,8 @@ Partial Class admin
             If Not connection Is Nothing Then
                 connection.Close()
             End If
-            ' Failures go to the event log only, and the page shows no message.
             globalObject.WriteToEventLog(ex.Message, EventLogEntryType.Error)
+            ErrorDisplay_Label.Text = "Please Verify the input and try again."
         End Try
     End Sub
 #End Region
@@ -216,13 +216,11 @@ Partial Class admin
                     outStr = outStr & ";" & DeviceType_CheckBoxList.Items(i).Text
                 End If
             Next
-            ' UpdateDefaultPage runs next and reads these checkboxes, not outStr, so this
-            ' adjustment to item 0 decides which landing page gets written.
+            ' UpdateDefaultPage runs next and reads these checkboxes, not outStr, so with none
+            ' checked item 0 is checked for it to write the TALVITRA landing page.
             If outStr = "" Then
                 outStr = "TALVITRA/WTR"
                 DeviceType_CheckBoxList.Items(0).Selected = True
-            Else
-                DeviceType_CheckBoxList.Items(0).Selected = False
             End If
             Using connection As SqlClient.SqlConnection = New SqlClient.SqlConnection(ConnectionString)
                 connection.Open()
@@ -238,8 +236,8 @@ Partial Class admin
             UpdateDefaultPage()
             Master.UpdateMenu()
             ' Reloading the page makes Page_Load rebuild the tabs and checkboxes from the newly
-            ' stored list.
-            Response.Redirect(Request.Url.ToString)
+            ' stored list. The response is not ended here, so the trace below is written.
+            Response.Redirect(Request.Url.ToString, False)
             globalObject.Log("DeviceType =" & outStr & " selected.", "SiteSettings_Trace", "")
         Catch ex As Exception
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)

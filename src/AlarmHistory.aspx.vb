@@ -137,6 +137,8 @@ Partial Class AlarmHistory
                 SortType = "ASC"
             End If
             If SelectedNodeID_TextBox.Text = "" Then
+                GridGroupingControl_TALVITRAAlarmHistory.DataSource = Nothing
+                GridGroupingControl_TALVITRAAlarmHistory.DataBind()
                 Exit Sub
             End If
 
@@ -159,7 +161,7 @@ Partial Class AlarmHistory
 
             ' Only a tag with a region, such as "de-DE", is used as a culture here. A bare tag
             ' such as "de" falls back to the thread's current culture.
-            CurrentLanguage = Request.UserLanguages(0)
+            CurrentLanguage = globalObject.FirstUserLanguage(Request)
             If CurrentLanguage.Contains("-") Then
                 Startdate = DateTime.Parse(sdate, New System.Globalization.CultureInfo(CurrentLanguage))
             Else
@@ -246,6 +248,8 @@ Partial Class AlarmHistory
             context.Response.AppendHeader("Content-Disposition", "attachment; filename=AlarmTableHistory_TALVITRA.xls")
             ' Ending the response keeps the page markup out of the downloaded data.
             context.Response.End()
+        Catch ex As System.Threading.ThreadAbortException
+            ' Response.End ends the request by aborting the thread once the file is sent: no error.
         Catch ex As Exception
             globalObject.WriteToEventLog(ex.Message, EventLogEntryType.Error)
             ErrorDisplay_Label.Text = globalObject.Error_Message
@@ -260,6 +264,8 @@ Partial Class AlarmHistory
     Public Overrides Sub VerifyRenderingInServerForm(ByVal control As Control)
     End Sub
     Protected Sub AddNode_Button_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles AddNode_Button.Click
+        ' The placeholder "Select" is not a node and is never added.
+        If StartNodeID_DropDownList.Text = "Select" Then Exit Sub
 
         If Me.SelectedNodeID_TextBox.Text <> "" Then
             Me.SelectedNodeID_TextBox.Text = Me.SelectedNodeID_TextBox.Text & "," & Me.StartNodeID_DropDownList.Text.Split("-")(0)
@@ -292,8 +298,7 @@ Partial Class AlarmHistory
         Else
             Me.SelectedNodeID_TextBox.Text = ""
         End If
-        ' If the text box was just cleared, Update returns before binding and the grid keeps its
-        ' old rows.
+        ' If the text box was just cleared, Update empties the grid.
         Update("", "")
     End Sub
 
@@ -309,7 +314,7 @@ Partial Class AlarmHistory
         Try
             numOfDay = 0
             If e.Item.Text <> "" Then numOfDay = e.Item.Text
-            culture = Request.UserLanguages(0)
+            culture = globalObject.FirstUserLanguage(Request)
             startdt = StartDT_TextBox.Text
             enddt = EndDT_TextBox.Text
             If culture.Contains("-") Then
@@ -349,7 +354,7 @@ Partial Class AlarmHistory
         If StartNodeID_DropDownList.Text = "Select" Then Exit Sub
 
         If Me.SelectedNodeID_TextBox.Text <> "" Then
-            If Me.SelectedNodeID_TextBox.Text.Contains(StartNodeID_DropDownList.Text.Split("-")(0)) Then Exit Sub
+            If Me.SelectedNodeID_TextBox.Text.Split(","c).Contains(StartNodeID_DropDownList.Text.Split("-")(0)) Then Exit Sub
 
             Me.SelectedNodeID_TextBox.Text = Me.SelectedNodeID_TextBox.Text & "," & Me.StartNodeID_DropDownList.Text.Split("-")(0)
         Else
@@ -365,7 +370,7 @@ Partial Class AlarmHistory
     Protected Overrides Sub InitializeCulture()
         MyBase.InitializeCulture()
         Dim Language As String
-        Language = Request.UserLanguages(0)
+        Language = globalObject.FirstUserLanguage(Request)
         If Language <> "" Then
             globalObject.SetCulture(Language, Language)
         End If

@@ -41,7 +41,7 @@ Partial Class AlarmReset_ST
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
         End Try
 
-        GridView1.DataBind()
+        Update()
 
 
     End Sub

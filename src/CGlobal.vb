@@ -119,6 +119,13 @@ Public Class CGlobal
         End Try
     End Sub
 
+    ''' <summary>The first language of the request's Accept-Language header without its quality
+    ''' ("en-GB;q=0.8" gives "en-GB"); "" when the browser sends none.</summary>
+    Public Function FirstUserLanguage(ByVal request As HttpRequest) As String
+        If request.UserLanguages Is Nothing OrElse request.UserLanguages.Length = 0 Then Return ""
+        Return request.UserLanguages(0).Split(";"c)(0).Trim()
+    End Function
+
     ''' <summary>Keeps browsers and proxies from reusing a stored copy of the page.</summary>
     Public Sub SetPageCache(ByVal page As System.Web.UI.Page)
         page.Response.Cache.SetCacheability(HttpCacheability.NoCache)

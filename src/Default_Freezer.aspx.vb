@@ -34,8 +34,7 @@ Partial Class Default_Freezer
     Dim EnableVerify As Boolean = False
     ''' <summary>
     ''' Maps a NodeID to 1 or 2, as filled by GetDuplicateData. The page object is new on each
-    ''' request and GetDuplicateData runs only on first load, so on postbacks this map is empty and
-    ''' no row shows Verify.
+    ''' request, so GetDuplicateData fills it on every request, postbacks included.
     ''' </summary>
     Dim ServerNodeDetails As New SortedDictionary(Of Integer, Integer)
     Private Const ModuleName As String = "Default_Freezer.aspx.vb"
@@ -57,29 +56,30 @@ Partial Class Default_Freezer
         globalObject.Log("Enter Page_Load()", "TALVITRAWebApp", "Default.aspx.vb")
         Try
 
-            ' If the key does not exist, OpenSubKey returns Nothing and GetValue throws. The
-            ' handler below logs it, so neither the grid setup nor the alarm indicator update runs
-            ' for this request.
+            ' If the key does not exist, OpenSubKey returns Nothing and the defaults stay.
             Dim key As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Cypress", False)
             NodeList = globalObject.GetNodeInfoListFromDB()
 
             ' A missing or empty registry value compares equal to "" and leaves the default.
-            If key.GetValue("NodeSampleIntervalCount") <> "" Then
-                NodeSampleIntervalCount = CInt(key.GetValue("NodeSampleIntervalCount"))
-            End If
-            If key.GetValue("Low_Batt_Voltage_Trip_Limit") <> "" Then
-                BatteryVoltageTripLimit = CInt(key.GetValue("Low_Batt_Voltage_Trip_Limit"))
+            If key IsNot Nothing Then
+                If key.GetValue("NodeSampleIntervalCount") <> "" Then
+                    NodeSampleIntervalCount = CInt(key.GetValue("NodeSampleIntervalCount"))
+                End If
+                If key.GetValue("Low_Batt_Voltage_Trip_Limit") <> "" Then
+                    BatteryVoltageTripLimit = CInt(key.GetValue("Low_Batt_Voltage_Trip_Limit"))
+                End If
+
+                key.Close()
             End If
 
-            key.Close()
-
-            ' The grid timestamp format and the duplicate map are prepared only on first load. The
-            ' alarm indicator is refreshed on every request.
+            ' The grid timestamp format is set only on first load. The duplicate map, which the
+            ' grid reads whenever it draws (the export included), and the alarm indicator are
+            ' refreshed on every request.
             If Not Page.IsPostBack Then
                 CType(Me.GridGroupingControl_WFM.TableDescriptor.Columns.GetColumnDescriptor("Timestamp").Appearance.AnyCell, GridStyleInfo).Format = "MM/dd/yyyy HH:mm:ss"
                 NodeList = globalObject.GetNodeInfoListFromDB()
-                GetDuplicateData()
             End If
+            GetDuplicateData()
             UpdateAlarmStatus()
 
         Catch ex As Exception
@@ -151,6 +151,7 @@ Partial Class Default_Freezer
                         ElseIf BinType = "BINARY-C/O" Then
                             If (BinValue = False) Then
                                 AlarmStatus = True
+                                Exit Do
                             End If
                         End If
                     Loop
@@ -294,21 +295,22 @@ Partial Class Default_Freezer
 
     Private Function GetDuplicateData() As Boolean
 
-        Dim EndDayStr As String
-        Dim StartDayStr As String = Now.AddDays(-2)
+        ' Dates, not text, go to SQL Server, so neither side's date format can misread them.
+        Dim EndDayStr As Date
+        Dim StartDayStr As Date = Now.AddDays(-2)
         Dim RecordCount As Integer = 0
         EndDayStr = Now
+        Dim conn As SqlConnection = Nothing
 
         Try
             ' This local list of IDs hides the NodeList field inside this function. If the list is
-            ' empty, the SQL text is empty and execution throws. The error is logged and the map
-            ' stays empty.
+            ' empty, the SQL text is empty and execution throws. The error is logged, the connection
+            ' closed and the map stays empty.
             Dim NodeList As List(Of Integer) = globalObject.GetNodeIDListFromDB()
             Dim strConnString As String = System.Configuration.ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
             Dim SqlStr As New StringBuilder()
             Dim NodeID As Integer = 0
 
-            Dim conn As SqlConnection
             conn = New SqlConnection(strConnString)
             For NodeID = 0 To NodeList.Count - 1
                 ' Builds one SELECT per node, joined with UNION ALL. The loop variable is a list
@@ -348,6 +350,9 @@ Partial Class Default_Freezer
             conn.Close()
 
         Catch ex As Exception
+            If conn IsNot Nothing Then
+                conn.Close()
+            End If
             globalObject.Log("GetDuplicateData() Error;" & ex.Message, "TALVITRAWebApp", "Default.aspx.vb")
         End Try
     End Function
@@ -374,6 +379,8 @@ Partial Class Default_Freezer
 
             globalObject.Log("exit Export_Button_Click()", "TALVITRAWebApp", ModuleName)
 
+        Catch ex As System.Threading.ThreadAbortException
+            ' Response.End ends the request by aborting the thread once the file is sent: no error.
         Catch ex As Exception
             globalObject.WriteToEventLog(ex.Message, EventLogEntryType.Error)
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
@@ -621,9 +628,7 @@ Partial Class Default_Freezer
                     CType(e.Style, GridStyleInfo).CellValue = CellContent
                 End If
             ElseIf Delta5 = -1 And CType(currentRecord.GetValue("Reading5"), Object) IsNot System.DBNull.Value Then
-                ' Here -1 is passed to FormatNumber, which then uses the regional default number
-                ' of decimal places instead of the raw text.
-                CellContent = FormatNumber(currentRecord.GetValue("Reading5"), Delta5, , , ) + "    -" + Stat5
+                CellContent = CType(currentRecord.GetValue("Reading5"), String) + "    -" + Stat5
                 If e.TableCellIdentity.Column.Name = "Reading5" Then
                     CType(e.Style, GridStyleInfo).CellValue = CellContent
                 End If

@@ -106,36 +106,39 @@ Public Class Default_ST
     Protected Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
 
         'Get Process settings from registry
-        Dim RegistryKey As Microsoft.Win32.RegistryKey
-        RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Cypress", False)
+        ' Using releases the key even when a value does not convert; a missing key (Nothing) keeps
+        ' every default declared on the fields.
+        Using RegistryKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Cypress", False)
+            If RegistryKey IsNot Nothing Then
+                ' A value that is empty keeps the default declared on the field. Values are converted
+                ' implicitly to Integer, or with CDec for the temperature limits.
+                If RegistryKey.GetValue("NodeSampleIntervalCount") <> "" Then
+                    NodeSampleIntervalCount = RegistryKey.GetValue("NodeSampleIntervalCount")
+                End If
+                If RegistryKey.GetValue("Low_Batt_Voltage_Trip_Limit") <> "" Then
+                    BatteryVoltageTripLimit = RegistryKey.GetValue("Low_Batt_Voltage_Trip_Limit")
+                End If
 
-        ' A value that is empty keeps the default declared on the field. Values are converted
-        ' implicitly to Integer, or with CDec for the temperature limits.
-        If RegistryKey.GetValue("NodeSampleIntervalCount") <> "" Then
-            NodeSampleIntervalCount = RegistryKey.GetValue("NodeSampleIntervalCount")
-        End If
-        If RegistryKey.GetValue("Low_Batt_Voltage_Trip_Limit") <> "" Then
-            BatteryVoltageTripLimit = RegistryKey.GetValue("Low_Batt_Voltage_Trip_Limit")
-        End If
+                If RegistryKey.GetValue("RSSI_Fair_Threshold") <> "" Then
+                    RSSIFairThreshold = RegistryKey.GetValue("RSSI_Fair_Threshold")
+                End If
 
-        If RegistryKey.GetValue("RSSI_Fair_Threshold") <> "" Then
-            RSSIFairThreshold = RegistryKey.GetValue("RSSI_Fair_Threshold")
-        End If
+                If RegistryKey.GetValue("RSSI_Poor_Threshold") <> "" Then
+                    RSSIPoorThreshold = RegistryKey.GetValue("RSSI_Poor_Threshold")
+                End If
 
-        If RegistryKey.GetValue("RSSI_Poor_Threshold") <> "" Then
-            RSSIPoorThreshold = RegistryKey.GetValue("RSSI_Poor_Threshold")
-        End If
+                If RegistryKey.GetValue("WSTM_MAX_Temperature_Limit") <> "" Then
+                    MAX_TEMPERATURE = CDec(RegistryKey.GetValue("WSTM_MAX_Temperature_Limit"))
 
-        If RegistryKey.GetValue("WSTM_MAX_Temperature_Limit") <> "" Then
-            MAX_TEMPERATURE = CDec(RegistryKey.GetValue("WSTM_MAX_Temperature_Limit"))
+                End If
 
-        End If
+                If RegistryKey.GetValue("WSTM_MIN_Temperature_Limit") <> "" Then
+                    MIN_TEMPERATURE = CDec(RegistryKey.GetValue("WSTM_MIN_Temperature_Limit"))
 
-        If RegistryKey.GetValue("WSTM_MIN_Temperature_Limit") <> "" Then
-            MIN_TEMPERATURE = CDec(RegistryKey.GetValue("WSTM_MIN_Temperature_Limit"))
-
-        End If
-        RegistryKey.Close()
+                End If
+                RegistryKey.Close()
+            End If
+        End Using
 
         'Load Data...
         GetData()
@@ -405,6 +408,8 @@ Public Class Default_ST
 
             globalObject.Log("exit Export_Button_Click()", "TALVITRAWebApp", ModuleName)
 
+        Catch ex As System.Threading.ThreadAbortException
+            ' Response.End ends the request by aborting the thread once the file is sent: no error.
         Catch ex As Exception
             globalObject.WriteToEventLog(ex.Message, EventLogEntryType.Error)
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)

@@ -54,16 +54,19 @@ Partial Class Default_TALVITRA
             RegKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Cypress", False)
             NodeList = globalObject.GetNodeInfoListFromDB
 
-            'NodeSampleIntervalCount
-            If RegKey.GetValue("NodeSampleIntervalCount") <> "" Then
-                NodeSampleIntervalCount = CInt(RegKey.GetValue("NodeSampleIntervalCount"))
-            End If
+            ' Without the key (Nothing) the defaults stay.
+            If RegKey IsNot Nothing Then
+                'NodeSampleIntervalCount
+                If RegKey.GetValue("NodeSampleIntervalCount") <> "" Then
+                    NodeSampleIntervalCount = CInt(RegKey.GetValue("NodeSampleIntervalCount"))
+                End If
 
-            If (RegKey.GetValue("Low_Batt_Voltage_Trip_Limit") <> "") Then
-                BatteryVoltageTripLimit = CInt(RegKey.GetValue("Low_Batt_Voltage_Trip_Limit"))
-            End If
+                If (RegKey.GetValue("Low_Batt_Voltage_Trip_Limit") <> "") Then
+                    BatteryVoltageTripLimit = CInt(RegKey.GetValue("Low_Batt_Voltage_Trip_Limit"))
+                End If
 
-            RegKey.Close()
+                RegKey.Close()
+            End If
             ' These run on every request, including postbacks. Grid layout defaults are applied
             ' only on the first load.
             GetDuplicateData()
@@ -105,16 +108,14 @@ Partial Class Default_TALVITRA
                 End If
 
 
-                ' This check always sets the colour again, so the final button colour follows
-                ' ExcursionDetect alone. The Lower Battery tooltip from the check above is left in
-                ' place.
+                ' An excursion turns the button red too; without one, the colour of the battery
+                ' check above stays.
                 StrCriteria = "SELECT * FROM ExcursionDetect"
                 objCommand = New SqlCommand(StrCriteria, sqlConn)
                 If objCommand.ExecuteScalar = "TRUE" Then
                     Button1.BackColor = System.Drawing.Color.Red
                     Button1.Text = "Alarm Status"
                 Else
-                    Button1.BackColor = System.Drawing.Color.Lime
                     Button1.Text = "Alarm Status"
                 End If
                 sqlConn.Close()
@@ -192,8 +193,9 @@ Partial Class Default_TALVITRA
     ''' groups per node, which is enough to tell one from many.
     ''' </summary>
     Private Function GetDuplicateData() As Boolean
-        Dim StartDateString As String = DateAndTime.Now.AddDays(-2)
-        Dim EndDateString As String = CStr(DateAndTime.Now)
+        ' Dates, not text, go to SQL Server, so neither side's date format can misread them.
+        Dim StartDateString As Date = DateAndTime.Now.AddDays(-2)
+        Dim EndDateString As Date = DateAndTime.Now
         Dim sqlConnectionString As String
         Dim tempNodeList As List(Of Integer)
         Dim sqlCmd As SqlCommand
@@ -208,7 +210,7 @@ Partial Class Default_TALVITRA
             sqlConn = New SqlConnection(sqlConnectionString)
             ' One SELECT per node, joined by UNION ALL, each with its own @NodeN parameter, so the
             ' whole check is a single round trip. With no nodes the SQL text is empty, and the
-            ' error is logged by the catch.
+            ' catch closes the connection and logs the error.
             For idx = 0 To tempNodeList.Count - 1
                 sqlString.Append("select distinct TOP(2) count(*) datacount , nodeid, Reading  from dbo.Readings_EngValue where  timestamp between @StartDate and @EndDate and nodeID=@Node" & CStr(idx) & " and Reading<>'0.0' group by Nodeid,Reading ")
                 If idx < tempNodeList.Count - 1 Then
@@ -236,6 +238,9 @@ Partial Class Default_TALVITRA
 
             sqlConn.Close()
         Catch ex As Exception
+            If sqlConn IsNot Nothing Then
+                sqlConn.Close()
+            End If
             globalObject.Log("GetDuplicateData() Error;" & ex.Message, "TALVITRAWebApp", ModuleName)
         End Try
     End Function
@@ -276,11 +281,13 @@ Partial Class Default_TALVITRA
 
             context.Response.ContentType = "text/csv"
             context.Response.AppendHeader("Content-Disposition", "attachment; filename=TALVITRAReadings.xls")
-            ' Response.End stops the request by throwing ThreadAbortException, so the catch below
-            ' also runs on a normal export.
+            ' Response.End stops the request by throwing ThreadAbortException, which the first catch
+            ' below lets pass as no error.
             context.Response.End()
 
 
+        Catch ex As System.Threading.ThreadAbortException
+            ' Response.End ends the request by aborting the thread once the file is sent: no error.
         Catch ex As Exception
             globalObject.WriteToEventLog(ex.Message, EventLogEntryType.Error)
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)

@@ -136,9 +136,9 @@ Partial Public Class Graph_BTRS_WBM
         secYAxis.ValueType = ChartValueType.Double
         secYAxis.Orientation = ChartOrientation.Vertical
         secYAxis.GridLineType.ForeColor = Color.LightGray
-        ' secYAxis is added only when RSSI is checked. AddNode_RSSI, which binds series to it,
-        ' runs under the same condition.
-        If RSSI_CheckBox.Checked = True Then
+        ' secYAxis is added only when RSSI is checked, and once, though a handler builds the chart
+        ' again. AddNode_RSSI, which binds series to it, runs under the same condition.
+        If RSSI_CheckBox.Checked = True AndAlso Not Chart1.Axes.Contains(secYAxis) Then
             Chart1.Axes.Add(secYAxis)
         End If
         ' Stacking lays the Y axes one above the other, so sequence and RSSI get separate bands.
@@ -245,7 +245,7 @@ Partial Public Class Graph_BTRS_WBM
             Dim STDatetime As Date
             Dim EndDatetime As Date
             Dim dataTable As DataTable
-            Dim cultureName As String = Request.UserLanguages(0)
+            Dim cultureName As String = globalObject.FirstUserLanguage(Request)
             If cultureName.Contains("-") Then
                 STDatetime = Date.Parse(StartDate, New CultureInfo(cultureName))
             Else
@@ -323,6 +323,7 @@ Partial Public Class Graph_BTRS_WBM
             Next
             Chart1.Series.EndUpdate()
         Catch ex As Exception
+            Chart1.Series.EndUpdate()
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
             ErrorDisplay_Label.Text = globalObject.Error_Message
         End Try
@@ -339,7 +340,7 @@ Partial Public Class Graph_BTRS_WBM
             Dim STDatetime As Date
             Dim EndDatetime As Date
             Dim dataTable As DataTable
-            Dim cultureName As String = Request.UserLanguages(0)
+            Dim cultureName As String = globalObject.FirstUserLanguage(Request)
             If cultureName.Contains("-") Then
                 STDatetime = Date.Parse(StartDate, New CultureInfo(cultureName))
             Else
@@ -418,6 +419,7 @@ Partial Public Class Graph_BTRS_WBM
             Next
             Chart1.Series.EndUpdate()
         Catch ex As Exception
+            Chart1.Series.EndUpdate()
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
             ErrorDisplay_Label.Text = globalObject.Error_Message
         End Try
@@ -438,7 +440,7 @@ Partial Public Class Graph_BTRS_WBM
             ' region, e.g. de-DE. A bare language such as en falls back to the current culture.
             ' The result is then written in en-US, so the data layer always receives
             ' month/day/year text.
-            Dim cultureName As String = Request.UserLanguages(0)
+            Dim cultureName As String = globalObject.FirstUserLanguage(Request)
             If cultureName.Contains("-") Then
                 STDatetime = Date.Parse(StartDate, New CultureInfo(cultureName))
             Else
@@ -532,6 +534,7 @@ Partial Public Class Graph_BTRS_WBM
             Next
             Chart1.Series.EndUpdate()
         Catch ex As Exception
+            Chart1.Series.EndUpdate()
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
             ErrorDisplay_Label.Text = globalObject.Error_Message
         End Try
@@ -548,7 +551,7 @@ Partial Public Class Graph_BTRS_WBM
             Dim STDatetime As Date
             Dim EndDatetime As Date
             Dim dataTable As DataTable
-            Dim cultureName As String = Request.UserLanguages(0)
+            Dim cultureName As String = globalObject.FirstUserLanguage(Request)
             If cultureName.Contains("-") Then
                 STDatetime = Date.Parse(StartDate, New CultureInfo(cultureName))
             Else
@@ -634,6 +637,7 @@ Partial Public Class Graph_BTRS_WBM
             Next
             Chart1.Series.EndUpdate()
         Catch ex As Exception
+            Chart1.Series.EndUpdate()
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
             ErrorDisplay_Label.Text = globalObject.Error_Message
         End Try
@@ -655,10 +659,10 @@ Partial Public Class Graph_BTRS_WBM
                 ' earlier ranges.
                 Chart1.PrimaryYAxis.RangeType = ChartAxisRangeType.Set
                 secYAxis.RangeType = ChartAxisRangeType.Set
-                ' The interval is a tenth of Max, not of the span. For example, Min 50 and Max 100
-                ' give steps of 10, which is five intervals.
-                Chart1.PrimaryYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), CDbl(Max_TextBox.Text) / 10)
-                secYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), CDbl(Max_TextBox.Text) / 10)
+                ' The interval is a tenth of the span. For example, Min 50 and Max 100 give steps
+                ' of 5, which is ten intervals.
+                Chart1.PrimaryYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), (CDbl(Max_TextBox.Text) - CDbl(Min_TextBox.Text)) / 10)
+                secYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), (CDbl(Max_TextBox.Text) - CDbl(Min_TextBox.Text)) / 10)
             End If
         Catch ex As Exception
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
@@ -1116,6 +1120,8 @@ Partial Public Class Graph_BTRS_WBM
     End Sub
 
     Protected Sub AddNode_Button_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles AddNode_Button.Click
+        ' The placeholder "Select" is not a node and is never added.
+        If StartNodeID_DropDownList.Text = "Select" Then Exit Sub
         If SelectedNodeID_TextBox.Text <> "" Then
             ' There is no duplicate check here. A repeated id is still drawn once, because
             ' ContainsSeries skips names already present.
@@ -1147,7 +1153,7 @@ Partial Public Class Graph_BTRS_WBM
             If e.Item.Text <> "" Then
                 numday = CInt(e.Item.Text)
             End If
-            Dim cultureName As String = Request.UserLanguages(0)
+            Dim cultureName As String = globalObject.FirstUserLanguage(Request)
             Dim EndDatetime As Date
             Dim STDatetime As Date
             Dim STDtime As String = StartDT_TextBox.Text
@@ -1334,7 +1340,7 @@ Partial Public Class Graph_BTRS_WBM
         Else
             If SelectedNodeID_TextBox.Text <> "" Then
                 'if SelectedNodeID_TextBox contains selected node, do not add
-                If SelectedNodeID_TextBox.Text.Contains(StartNodeID_DropDownList.Text.Split("-"c)(0)) Then
+                If SelectedNodeID_TextBox.Text.Split(","c).Contains(StartNodeID_DropDownList.Text.Split("-"c)(0)) Then
                     Exit Sub
                 Else
                     SelectedNodeID_TextBox.Text = SelectedNodeID_TextBox.Text & "," & StartNodeID_DropDownList.Text.Split("-"c)(0)
@@ -1355,7 +1361,7 @@ Partial Public Class Graph_BTRS_WBM
         MyBase.InitializeCulture()
         ' InitializeCulture runs before postback data is loaded, so the culture set here applies
         ' to every parse on this request. An empty first language leaves the culture unchanged.
-        Dim language As String = Request.UserLanguages(0)
+        Dim language As String = globalObject.FirstUserLanguage(Request)
         If language <> "" Then
             globalObject.SetCulture(language, language)
         End If

@@ -63,6 +63,9 @@ Partial Class Graph_Diagnostic_UPS
         strEndPage = EndDT_TextBox.Text & " " & EndTime_DropDownList.SelectedValue
 
         If UpdateGraph Then
+            ' The nodes come from the UPS, bank and battery lists here; a report request
+            ' (CreateImage) names its own.
+            FillNodeList()
             'Accumulating data of graphs for graph export as image
             AddNode(strStartDTime, strEndPage)
         End If
@@ -164,7 +167,7 @@ Partial Class Graph_Diagnostic_UPS
             .GridLineType.ForeColor = System.Drawing.Color.LightGray
         End With
         'The following code add the axis to the chart
-        If Temperature_CheckBox.Checked = True Then Chart1.Axes.Add(secYAxis)
+        If Temperature_CheckBox.Checked = True AndAlso Not Chart1.Axes.Contains(secYAxis) Then Chart1.Axes.Add(secYAxis)
         Chart1.ChartArea.YAxesLayoutMode = ChartAxesLayoutMode.Stacking
         secYAxis.Title = "Temperature(C)"
 
@@ -180,7 +183,7 @@ Partial Class Graph_Diagnostic_UPS
             .GridLineType.ForeColor = System.Drawing.Color.LightGray
         End With
 
-        If Resistance_CheckBox.Checked = True Then Chart1.Axes.Add(terYAxis)
+        If Resistance_CheckBox.Checked = True AndAlso Not Chart1.Axes.Contains(terYAxis) Then Chart1.Axes.Add(terYAxis)
         Chart1.ChartArea.YAxesLayoutMode = ChartAxesLayoutMode.Stacking
         terYAxis.Title = "Resistance(mOhm)"
 
@@ -308,7 +311,6 @@ Partial Class Graph_Diagnostic_UPS
         Try
             'Clear all series
             Chart1.Series.Clear()
-            FillNodeList()
 
             'Following code will count the no of Y axis to be displayed and then fix the max count that can
             'be handled by chart
@@ -325,6 +327,12 @@ Partial Class Graph_Diagnostic_UPS
             If Voltage_CheckBox.Checked = True Then
                 'Add the nodes for primary Y Axis
                 AddNode_PrimYAxis(StartDate, EndDate)
+            End If
+            If Temperature_CheckBox.Checked = True Then
+                AddNode_SecYAxis(StartDate, EndDate)
+            End If
+            If Resistance_CheckBox.Checked = True Then
+                AddNode_TerYAxis(StartDate, EndDate)
             End If
 
 
@@ -365,7 +373,7 @@ Partial Class Graph_Diagnostic_UPS
 
         Chart1.Series.BeginUpdate()
         Try
-            datTempStartDate = Request.UserLanguages(0)
+            datTempStartDate = globalObject.FirstUserLanguage(Request)
             If datTempStartDate.Contains("-") Then
                 strStartTime = DateTime.Parse(StartDate, New CultureInfo(datTempStartDate))
             Else
@@ -476,6 +484,7 @@ Partial Class Graph_Diagnostic_UPS
             Chart1.Series.EndUpdate()
 
         Catch ex As Exception
+            Chart1.Series.EndUpdate()
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
             ErrorDisplay_Label.Text = globalObject.Error_Message
         End Try
@@ -597,6 +606,7 @@ Partial Class Graph_Diagnostic_UPS
             Chart1.Series.EndUpdate()
 
         Catch ex As Exception
+            Chart1.Series.EndUpdate()
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
             ErrorDisplay_Label.Text = globalObject.Error_Message
         End Try
@@ -719,6 +729,7 @@ Partial Class Graph_Diagnostic_UPS
             Chart1.Series.EndUpdate()
 
         Catch ex As Exception
+            Chart1.Series.EndUpdate()
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
             ErrorDisplay_Label.Text = globalObject.Error_Message
         End Try
@@ -736,9 +747,9 @@ Partial Class Graph_Diagnostic_UPS
                 Chart1.PrimaryYAxis.RangeType = ChartAxisRangeType.Set
                 secYAxis.RangeType = ChartAxisRangeType.Set
                 terYAxis.RangeType = ChartAxisRangeType.Set
-                Chart1.PrimaryYAxis.Range = New MinMaxInfo(Min_TextBox.Text, Max_TextBox.Text, Max_TextBox.Text / 10)
-                secYAxis.Range = New MinMaxInfo(Min_TextBox.Text, Max_TextBox.Text, Max_TextBox.Text / 10)
-                terYAxis.Range = New MinMaxInfo(Min_TextBox.Text, Max_TextBox.Text, Max_TextBox.Text / 10)
+                Chart1.PrimaryYAxis.Range = New MinMaxInfo(Min_TextBox.Text, Max_TextBox.Text, (Max_TextBox.Text - Min_TextBox.Text) / 10)
+                secYAxis.Range = New MinMaxInfo(Min_TextBox.Text, Max_TextBox.Text, (Max_TextBox.Text - Min_TextBox.Text) / 10)
+                terYAxis.Range = New MinMaxInfo(Min_TextBox.Text, Max_TextBox.Text, (Max_TextBox.Text - Min_TextBox.Text) / 10)
 
             End If
         Catch ex As Exception
@@ -1185,7 +1196,7 @@ Partial Class Graph_Diagnostic_UPS
 
         Temp_resultString = listDevices.ToString()
 
-        Temp_resultString = Temp_resultString.Remove(listDevices.ToString.Length - 1, 1)
+        Temp_resultString = Temp_resultString.TrimEnd(","c)
 
         If (UPS_DropDownList.SelectedValue = "ALL") Then
             nodelist = Nothing
@@ -1289,7 +1300,7 @@ Partial Class Graph_Diagnostic_UPS
             If e.Item.Text <> "" Then
                 Duration = e.Item.Text
             End If
-            datTempStartDate = Request.UserLanguages(0)
+            datTempStartDate = globalObject.FirstUserLanguage(Request)
             strStartTime = StartDT_TextBox.Text
             strEndTime = EndDT_TextBox.Text
 
@@ -1622,6 +1633,8 @@ Partial Class Graph_Diagnostic_UPS
             context.Response.AppendHeader("Content-Disposition", "attachment; filename=WBMGraphData.xls")
             context.Response.End()
 
+        Catch ex As System.Threading.ThreadAbortException
+            ' Response.End ends the request by aborting the thread once the file is sent: no error.
         Catch ex As Exception
             ErrorDisplay_Label.Text = globalObject.Error_Message
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)

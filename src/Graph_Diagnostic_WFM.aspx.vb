@@ -211,7 +211,7 @@ Public Class Graph_Diagnostic_WFM
         secYAxis.ValueType = ChartValueType.Double
         secYAxis.Orientation = ChartOrientation.Vertical
         secYAxis.GridLineType.ForeColor = Color.LightGray
-        If DoorSwitch_CheckBox.Checked = True Then
+        If DoorSwitch_CheckBox.Checked = True AndAlso Not Chart1.Axes.Contains(secYAxis) Then
             Chart1.Axes.Add(secYAxis)
         End If
         Chart1.ChartArea.YAxesLayoutMode = ChartAxesLayoutMode.SideBySide
@@ -226,7 +226,7 @@ Public Class Graph_Diagnostic_WFM
         terYAxis.ValueType = ChartValueType.Double
         terYAxis.Orientation = ChartOrientation.Vertical
         terYAxis.GridLineType.ForeColor = Color.LightGray
-        If LS_CheckBox.Checked = True Then
+        If LS_CheckBox.Checked = True AndAlso Not Chart1.Axes.Contains(terYAxis) Then
             Chart1.Axes.Add(terYAxis)
         End If
         Chart1.ChartArea.YAxesLayoutMode = ChartAxesLayoutMode.SideBySide
@@ -240,7 +240,7 @@ Public Class Graph_Diagnostic_WFM
         fourthYAxis.ValueType = ChartValueType.Double
         fourthYAxis.Orientation = ChartOrientation.Vertical
         fourthYAxis.GridLineType.ForeColor = Color.LightGray
-        If HS_CheckBox.Checked = True Then
+        If HS_CheckBox.Checked = True AndAlso Not Chart1.Axes.Contains(fourthYAxis) Then
             Chart1.Axes.Add(fourthYAxis)
         End If
         Chart1.ChartArea.YAxesLayoutMode = ChartAxesLayoutMode.SideBySide
@@ -375,10 +375,19 @@ Public Class Graph_Diagnostic_WFM
             ' the page object is new each time.
             If TotalCheckBoxChecked >= 2 Then DataCountLimitForCompression_WFM = 500
 
-            ' Only the primary-axis series is built in this path, and it reads column 6 through
-            ' the NODEID branch.
+            ' The primary-axis series reads column 6 through the NODEID branch; each other box
+            ' adds the series of its own axis.
             If Temperature_CheckBox.Checked = True Then
                 AddNode_PrimYAxis(StartDate, EndDate)
+            End If
+            If DoorSwitch_CheckBox.Checked = True Then
+                AddNode_SecYAxis(StartDate, EndDate)
+            End If
+            If LS_CheckBox.Checked = True Then
+                AddNode_TerYAxis(StartDate, EndDate)
+            End If
+            If HS_CheckBox.Checked = True Then
+                AddNode_ForYAxis(StartDate, EndDate)
             End If
 
         Catch ex As Exception
@@ -417,7 +426,7 @@ Public Class Graph_Diagnostic_WFM
             ' The first browser language picks the parse culture. A specific culture such as
             ' "en-GB" is used directly. A neutral one such as "en" falls back to the thread
             ' culture set in InitializeCulture.
-            Dim userLanguage As String = Request.UserLanguages(0)
+            Dim userLanguage As String = globalObject.FirstUserLanguage(Request)
 
             If userLanguage.Contains("-") Then
                 STDateTime = DateTime.Parse(StartDate, New CultureInfo(userLanguage))
@@ -524,6 +533,7 @@ Public Class Graph_Diagnostic_WFM
             Chart1.Series.EndUpdate()
 
         Catch ex As Exception
+            Chart1.Series.EndUpdate()
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
             ErrorDisplay_Label.Text = globalObject.Error_Message
         End Try
@@ -629,6 +639,7 @@ Public Class Graph_Diagnostic_WFM
 
             Chart1.Series.EndUpdate()
         Catch ex As Exception
+            Chart1.Series.EndUpdate()
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
             ErrorDisplay_Label.Text = globalObject.Error_Message
         End Try
@@ -735,6 +746,7 @@ Public Class Graph_Diagnostic_WFM
             Chart1.Series.EndUpdate()
 
         Catch ex As Exception
+            Chart1.Series.EndUpdate()
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
             ErrorDisplay_Label.Text = globalObject.Error_Message
         End Try
@@ -839,6 +851,7 @@ Public Class Graph_Diagnostic_WFM
             Chart1.Series.EndUpdate()
 
         Catch ex As Exception
+            Chart1.Series.EndUpdate()
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
             ErrorDisplay_Label.Text = globalObject.Error_Message
         End Try
@@ -857,14 +870,14 @@ Public Class Graph_Diagnostic_WFM
                 secYAxis.RangeType = ChartAxisRangeType.Set
                 terYAxis.RangeType = ChartAxisRangeType.Set
                 fourthYAxis.RangeType = ChartAxisRangeType.Set
-                ' The manual range's interval is a tenth of Max. For example, Min 0 and Max 50
-                ' step by 5, and Min 20 and Max 50 also step by 5, giving six intervals.
+                ' The manual range's interval is a tenth of the span. For example, Min 0 and Max 50
+                ' step by 5, and Min 20 and Max 50 step by 3, ten intervals each.
                 ' Non-numeric text throws before any range is assigned, so the axes are left in
                 ' Set mode with their old ranges.
-                Chart1.PrimaryYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), CDbl(Max_TextBox.Text) / 10)
-                secYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), CDbl(Max_TextBox.Text) / 10)
-                terYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), CDbl(Max_TextBox.Text) / 10)
-                fourthYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), CDbl(Max_TextBox.Text) / 10)
+                Chart1.PrimaryYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), (CDbl(Max_TextBox.Text) - CDbl(Min_TextBox.Text)) / 10)
+                secYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), (CDbl(Max_TextBox.Text) - CDbl(Min_TextBox.Text)) / 10)
+                terYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), (CDbl(Max_TextBox.Text) - CDbl(Min_TextBox.Text)) / 10)
+                fourthYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), (CDbl(Max_TextBox.Text) - CDbl(Min_TextBox.Text)) / 10)
             End If
 
         Catch ex As Exception
@@ -913,54 +926,54 @@ Public Class Graph_Diagnostic_WFM
                     ' current, high-stage current, door switch and temperature, 5 is the label and
                     ' 6 is the NODEID reading.
                     If DataType = "LSC" Then
+                        If Node_DataTable.Rows(g).Item(1) Is DBNull.Value Then Continue For
+
                         If Log_CheckBox.Checked = True Then
                             If Node_DataTable.Rows(g).Item(1) = 0 Then
                                 Continue For
                             End If
                         End If
 
-                        If Node_DataTable.Rows(g).Item(1) Is DBNull.Value Then Continue For
-
                         Log_dbval = CDbl(Node_DataTable.Rows(g).Item(1))
                     ElseIf DataType = "HSC" Then
+                        If Node_DataTable.Rows(g).Item(2) Is DBNull.Value Then Continue For
+
                         If Log_CheckBox.Checked = True Then
                             If Node_DataTable.Rows(g).Item(2) = 0 Then
                                 Continue For
                             End If
                         End If
 
-                        If Node_DataTable.Rows(g).Item(2) Is DBNull.Value Then Continue For
-
                         Log_dbval = CDbl(Node_DataTable.Rows(g).Item(2))
                     ElseIf DataType = "DOORSWITCH" Then
+                        If Node_DataTable.Rows(g).Item(3) Is DBNull.Value Then Continue For 'The datatype isn't correctly read. Passes the data which is invalid.
+
                         If Log_CheckBox.Checked = True Then
                             If Node_DataTable.Rows(g).Item(3) = 0 Then
                                 Continue For
                             End If
                         End If
 
-                        If Node_DataTable.Rows(g).Item(3) Is DBNull.Value Then Continue For 'The datatype isn't correctly read. Passes the data which is invalid.
-
                         Log_dbval = CDbl(Node_DataTable.Rows(g).Item(3))
 
                     ElseIf DataType = "TEMPERATURE" Then
+                        If Node_DataTable.Rows(g).Item(4) Is DBNull.Value Then Continue For
+
                         If Log_CheckBox.Checked = True Then
                             If Node_DataTable.Rows(g).Item(4) = 0 Then
                                 Continue For
                             End If
                         End If
 
-                        If Node_DataTable.Rows(g).Item(4) Is DBNull.Value Then Continue For
-
                         Log_dbval = CDbl(Node_DataTable.Rows(g).Item(4))
                     ElseIf DataType = "NODEID" Then
+                        If Node_DataTable.Rows(g).Item(6) Is DBNull.Value Then Continue For
+
                         If Log_CheckBox.Checked = True Then
                             If Node_DataTable.Rows(g).Item(6) = 0 Then
                                 Continue For
                             End If
                         End If
-
-                        If Node_DataTable.Rows(g).Item(6) Is DBNull.Value Then Continue For
 
                         Log_dbval = CDbl(Node_DataTable.Rows(g).Item(6))
                     End If
@@ -1385,6 +1398,8 @@ Public Class Graph_Diagnostic_WFM
     End Sub
 
     Protected Sub AddNode_Button_Click(ByVal sender As Object, ByVal e As EventArgs) Handles AddNode_Button.Click
+        ' The placeholder "Select" is not a node and is never added.
+        If StartNodeID_DropDownList.Text = "Select" Then Exit Sub
         If SelectedNodeID_TextBox.Text <> "" Then
             ' This appends without checking for duplicates. Repeated ids are dropped later by the
             ' series-name check.
@@ -1414,7 +1429,7 @@ Public Class Graph_Diagnostic_WFM
             ' An empty item text gives a 0-day span, so start and end fall on the same date.
             If e.Item.Text <> "" Then MenuValue = CInt(e.Item.Text)
 
-            Dim userLanguage As String = Request.UserLanguages(0)
+            Dim userLanguage As String = globalObject.FirstUserLanguage(Request)
             Dim FromDateStr As String = Me.StartDT_TextBox.Text
             Dim ToDateStr As String = Me.EndDT_TextBox.Text
 
@@ -1607,8 +1622,8 @@ Public Class Graph_Diagnostic_WFM
         End If
 
         If SelectedNodeID_TextBox.Text <> "" Then
-            ' The id is added only if the box's text does not already contain it.
-            If SelectedNodeID_TextBox.Text.Contains(StartNodeID_DropDownList.Text.Split("-"c)(0)) = False Then
+            ' The id is added only if the list does not already hold it.
+            If SelectedNodeID_TextBox.Text.Split(","c).Contains(StartNodeID_DropDownList.Text.Split("-"c)(0)) = False Then
                 SelectedNodeID_TextBox.Text &= "," & StartNodeID_DropDownList.Text.Split("-"c)(0)
             End If
         Else
@@ -1667,11 +1682,13 @@ Public Class Graph_Diagnostic_WFM
             ' The body is tab-separated text. The .xls name makes a spreadsheet program open it.
             HttpContext.Response.ContentType = "text/csv"
             HttpContext.Response.AppendHeader("Content-Disposition", "attachment; filename=WFMGraphData.xls")
-            ' Response.End raises ThreadAbortException. The catch below still runs for it and the
-            ' exception is raised again when that catch ends, so the exit log line is not reached
+            ' Response.End raises ThreadAbortException. The first catch below takes it as no error,
+            ' and it is raised again when that catch ends, so the exit log line is not reached
             ' after a successful export.
             HttpContext.Response.End()
 
+        Catch ex As System.Threading.ThreadAbortException
+            ' Response.End ends the request by aborting the thread once the file is sent: no error.
         Catch ex As Exception
             ErrorDisplay_Label.Text = globalObject.Error_Message
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)

@@ -20,6 +20,8 @@ Partial Class Graph_UPSCurrent
     Private UpdateGraph As Boolean = True
     Private ConnectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
     Private Const ModuleName As String = "Graph_UPSCurrent.aspx.vb"
+    ''' <summary>The folder that report pictures (CR=1) are written into; the FP a request names must lie within it.</summary>
+    Private Const REPORT_FOLDER As String = "C:\wgrlog"
     Dim zoomed_in As Boolean
     Private DataType As String = ""
 
@@ -193,10 +195,12 @@ Partial Class Graph_UPSCurrent
             AddNode(StartDate, EndDate)
 
             Dim filename As String = FilePath + "\NodeReading_" + SiteID + "_" + NodeID + ".png"
-            Dim baseFolder As String = System.IO.Path.GetFullPath(FilePath + "\")
+            ' Both folders are taken through GetDirectoryName, so they are written alike where the
+            ' runtime maps Windows paths (Mono).
+            Dim baseFolder As String = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(REPORT_FOLDER + "\")) + System.IO.Path.DirectorySeparatorChar
             Dim fullFileName As String = System.IO.Path.GetFullPath(filename)
-            If Not fullFileName.StartsWith(baseFolder, StringComparison.OrdinalIgnoreCase) Then
-                Throw New ArgumentException("Image file name does not lie within the given folder.")
+            If Not (System.IO.Path.GetDirectoryName(fullFileName) + System.IO.Path.DirectorySeparatorChar).StartsWith(baseFolder, StringComparison.OrdinalIgnoreCase) Then
+                Throw New ArgumentException("Image file name does not lie within the report folder.")
             End If
             'Comment: if file already exist, it will overwrite the file, but make sure you have the permission to the file in the folder
             Chart1.SaveImage(fullFileName)
@@ -228,7 +232,7 @@ Partial Class Graph_UPSCurrent
                 Dim startDT As DateTime
                 Dim endDT As DateTime
 
-                Dim culture = Request.UserLanguages(0)
+                Dim culture = globalObject.FirstUserLanguage(Request)
                 Dim myCultureInfo As CultureInfo
                 'format culture if required
                 If culture.Contains("-") Then
@@ -343,6 +347,7 @@ Partial Class Graph_UPSCurrent
 
                 globalObject.Log("Exit AddNode()", "TALVITRAWebApp", ModuleName)
             Catch ex As Exception
+                Chart1.Series.EndUpdate()
                 globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
                 ErrorDisplay_Label.Text = globalObject.Error_Message
             End Try
@@ -358,7 +363,7 @@ Partial Class Graph_UPSCurrent
 
             Else
                 Chart1.PrimaryYAxis.RangeType = ChartAxisRangeType.Set
-                Chart1.PrimaryYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), CDbl(Max_TextBox.Text) / 10)
+                Chart1.PrimaryYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), (CDbl(Max_TextBox.Text) - CDbl(Min_TextBox.Text)) / 10)
             End If
 
 
@@ -673,6 +678,8 @@ Partial Class Graph_UPSCurrent
 
 
     Protected Sub AddNode_Button_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles AddNode_Button.Click
+        ' The placeholder "Select" is not a node and is never added.
+        If StartNodeID_DropDownList.Text = "Select" Then Exit Sub
         If Not SelectedNodeID_TextBox.Text = "" Then
             SelectedNodeID_TextBox.Text = SelectedNodeID_TextBox.Text & "," & StartNodeID_DropDownList.Text.Split("-")(0)
         Else
@@ -703,7 +710,7 @@ Partial Class Graph_UPSCurrent
             Dim sdt As DateTime
             Dim edt As DateTime
 
-            Dim culture = Request.UserLanguages(0)
+            Dim culture = globalObject.FirstUserLanguage(Request)
             Dim myCultureInfo As CultureInfo
 
             'The datetime format is dd/MM/yyyy for UK
@@ -796,7 +803,7 @@ Partial Class Graph_UPSCurrent
         End If
         If Not SelectedNodeID_TextBox.Text = "" Then
 
-            If SelectedNodeID_TextBox.Text.Contains(StartNodeID_DropDownList.Text.Split("-")(0)) Then
+            If SelectedNodeID_TextBox.Text.Split(","c).Contains(StartNodeID_DropDownList.Text.Split("-")(0)) Then
                 Exit Sub
             End If
 
@@ -820,7 +827,7 @@ Partial Class Graph_UPSCurrent
 
     Protected Overrides Sub InitializeCulture()
         MyBase.InitializeCulture()
-        Dim culture = HttpContext.Current.Request.UserLanguages(0)
+        Dim culture = globalObject.FirstUserLanguage(HttpContext.Current.Request)
         If culture <> "" Then
             globalObject.SetCulture(culture, culture)
         End If
@@ -842,7 +849,7 @@ Partial Class Graph_UPSCurrent
             End If
             Dim startDT As DateTime
             Dim endDT As DateTime
-            Dim culture = Request.UserLanguages(0)
+            Dim culture = globalObject.FirstUserLanguage(Request)
             Dim myCultureInfo As CultureInfo
 
             If culture.Contains("-") Then
@@ -890,6 +897,8 @@ Partial Class Graph_UPSCurrent
                              "attachment; filename=WBCGraphData.xls")
             CurrentResponse.Response.End()
 
+        Catch ex As System.Threading.ThreadAbortException
+            ' Response.End ends the request by aborting the thread once the file is sent: no error.
         Catch ex As Exception
 
             ErrorDisplay_Label.Text = globalObject.Error_Message

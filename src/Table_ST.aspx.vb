@@ -142,7 +142,7 @@ Public Class Table_ST
 
                 EndDateTime = CType(Me.EndDT_TextBox, Syncfusion.Web.UI.WebControls.Shared.BaseEditTextBox).Text + " " + Me.EndTime_DropDownList.SelectedValue
 
-                Dim culture As String = Request.UserLanguages(0)
+                Dim culture As String = globalObject.FirstUserLanguage(Request)
                 Dim dtNow As DateTime
 
                 ' A language tag with a region, such as "de-DE", is parsed with that culture. A
@@ -176,12 +176,10 @@ Public Class Table_ST
                 str_ = "Select DeviceID, TimeStamp,InletTemp, OutletTemp,DeltaTemp, Name,Location,Application,Pressure,Manufacturer,Model,Size,Battery,RSSI,ColdJunctionTemp,Condition,Type from dbo.WSTMReadings_engValue   where DeviceID in (" + nodeidstr + ") and  [Timestamp] between '" + NowDateTime + "' and '" + EndDateTime + "' ORDER by DeviceID ASC,[timestamp] DESC"
                 Dim newTbl As DataTable = globalObject.GetDBSelectResult(str_, DataType)
 
-                If newTbl.Rows.Count > 0 Then
-                    'Update TableControl data values 
-                    Me.GridGroupingControl_WSTMTable.DataSource = newTbl
-                    Me.GridGroupingControl_WSTMTable.DataBind()
-
-                End If
+                ' Bound even when empty, so a window without readings shows no rows of an earlier one.
+                'Update TableControl data values 
+                Me.GridGroupingControl_WSTMTable.DataSource = newTbl
+                Me.GridGroupingControl_WSTMTable.DataBind()
             End If
         Catch ex As Exception
             globalObject.WriteToEventLog(ex.Message, EventLogEntryType.Error)
@@ -263,6 +261,8 @@ Public Class Table_ST
             ' the content type says text/csv.
             ChangePassCurrContext.Response.AppendHeader("Content-Disposition", "attachment; filename=TableHistory_WSTM.xls")
             ChangePassCurrContext.Response.End()
+        Catch ex As System.Threading.ThreadAbortException
+            ' Response.End ends the request by aborting the thread once the file is sent: no error.
         Catch ex As Exception
             globalObject.WriteToEventLog(ex.Message, EventLogEntryType.Error)
             ErrorDisplay_Label.Text = globalObject.Error_Message 'System error     
@@ -307,6 +307,8 @@ Public Class Table_ST
     End Sub
 
     Protected Sub AddNode_Button_Click(ByVal sender As Object, ByVal e As EventArgs) Handles AddNode_Button.Click
+        ' The placeholder "Select" is not a node and is never added.
+        If StartNodeID_DropDownList.Text = "Select" Then Exit Sub
 
 
         If (Me.SelectedNodeID_TextBox.Text <> "") Then
@@ -353,7 +355,7 @@ Public Class Table_ST
                 iOffSet = CInt(e.Item.Text)
 
             End If
-            dLang = Request.UserLanguages(0)
+            dLang = globalObject.FirstUserLanguage(Request)
             Dim dEnd As DateTime
             Dim dNow As DateTime
             Dim strNow As String = CType(Me.StartDT_TextBox, Syncfusion.Web.UI.WebControls.Shared.BaseEditTextBox).Text

@@ -111,7 +111,7 @@ Partial Class Table_UPSCurrent
 
             Dim Selectedstart As String = StartDT_TextBox.Text + " " + StartTime_DropDownList.SelectedValue
             Dim SelectedEnd As String = EndDT_TextBox.Text + " " + EndTime_DropDownList.SelectedValue
-            Dim language As String = Request.UserLanguages(0)
+            Dim language As String = globalObject.FirstUserLanguage(Request)
 
             Dim SelectedstartTime As Date
             ' Only a tag with a region, such as "de-DE", is used as the parse culture; otherwise
@@ -236,6 +236,8 @@ Partial Class Table_UPSCurrent
             context.Response.AppendHeader("Content-Disposition", "attachment; filename=UPSCurrentTableHistory.xls")
             ' Ends the response so only the file is sent and no page markup follows it.
             context.Response.End()
+        Catch ex As System.Threading.ThreadAbortException
+            ' Response.End ends the request by aborting the thread once the file is sent: no error.
         Catch ex As Exception
             globalObject.WriteToEventLog(ex.Message, EventLogEntryType.Error)
             ErrorDisplay_Label.Text = globalObject.Error_Message
@@ -278,6 +280,8 @@ Partial Class Table_UPSCurrent
     End Sub
 
     Protected Sub AddNode_Button_Click(ByVal sender As Object, ByVal e As EventArgs) Handles AddNode_Button.Click
+        ' The placeholder "Select" is not a node and is never added.
+        If StartNodeID_DropDownList.Text = "Select" Then Exit Sub
         If SelectedNodeID_TextBox.Text <> "" Then
             SelectedNodeID_TextBox.Text = SelectedNodeID_TextBox.Text + "," + StartNodeID_DropDownList.Text.Split("-")(0)
         Else
@@ -325,7 +329,7 @@ Partial Class Table_UPSCurrent
                 Days = e.Item.Text
             End If
 
-            Dim language As String = Request.UserLanguages(0)
+            Dim language As String = globalObject.FirstUserLanguage(Request)
 
             Dim StartTime As Date
             Dim EndTime As Date
@@ -376,7 +380,7 @@ Partial Class Table_UPSCurrent
             Exit Sub
         End If
         If SelectedNodeID_TextBox.Text <> "" Then
-            If SelectedNodeID_TextBox.Text.Contains(StartNodeID_DropDownList.Text.Split("-")(0)) Then
+            If SelectedNodeID_TextBox.Text.Split(","c).Contains(StartNodeID_DropDownList.Text.Split("-")(0)) Then
                 Exit Sub
             End If
             SelectedNodeID_TextBox.Text = SelectedNodeID_TextBox.Text + "," + StartNodeID_DropDownList.Text.Split("-")(0)
@@ -399,7 +403,7 @@ Partial Class Table_UPSCurrent
 
     Protected Overrides Sub InitializeCulture()
         MyBase.InitializeCulture()
-        Dim language As String = Request.UserLanguages(0)
+        Dim language As String = globalObject.FirstUserLanguage(Request)
         ' With an empty language, the default culture is kept.
         If language <> "" Then
             globalObject.SetCulture(language, language)

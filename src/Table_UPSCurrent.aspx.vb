@@ -145,7 +145,7 @@ Partial Class AlarmHistory_UPSCurrent
 
             ' Only a full language-region tag such as "de-DE" is used as the parse culture. A bare
             ' tag such as "de" falls back to the thread culture set in InitializeCulture.
-            strCulture = Request.UserLanguages(0)
+            strCulture = globalObject.FirstUserLanguage(Request)
 
 
             If (strCulture.Contains("-")) Then
@@ -283,6 +283,8 @@ Partial Class AlarmHistory_UPSCurrent
             response.AppendHeader("Content-Disposition", "attachment; filename=UPSCurrentTableHistory.xls")
             ' End stops the request here, so only the text written above reaches the download.
             response.End()
+        Catch ex As System.Threading.ThreadAbortException
+            ' Response.End ends the request by aborting the thread once the file is sent: no error.
         Catch ex As Exception
             globalObject.WriteToEventLog(ex.Message, EventLogEntryType.Error)
             ErrorDisplay_Label.Text = globalObject.Error_Message
@@ -339,6 +341,8 @@ Partial Class AlarmHistory_UPSCurrent
         ' Verifies that the control is rendered 
     End Sub
     Protected Sub AddNode_Button_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles AddNode_Button.Click
+        ' The placeholder "Select" is not a node and is never added.
+        If StartNodeID_DropDownList.Text = "Select" Then Exit Sub
         If SelectedNodeID_TextBox.Text <> "" Then
 
             ' This appends without the containment check that the dropdown selection handler
@@ -398,7 +402,7 @@ Partial Class AlarmHistory_UPSCurrent
                 fTime = e.Item.Text
             End If
 
-            strCulture = Request.UserLanguages(0)
+            strCulture = globalObject.FirstUserLanguage(Request)
             SdateTime = StartDT_TextBox.Text
 
             EdateTime = EndDT_TextBox.Text
@@ -445,8 +449,8 @@ Partial Class AlarmHistory_UPSCurrent
     Protected Sub StartNodeID_DropDownList_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles StartNodeID_DropDownList.SelectedIndexChanged
         If StartNodeID_DropDownList.Text <> "Select" Then
             If SelectedNodeID_TextBox.Text <> "" Then
-                ' The add is skipped when the ID text already appears anywhere in the list.
-                If SelectedNodeID_TextBox.Text.Contains(StartNodeID_DropDownList.Text.Split("-")(0)) Then
+                ' The add is skipped when the ID is already one of the list's IDs.
+                If SelectedNodeID_TextBox.Text.Split(","c).Contains(StartNodeID_DropDownList.Text.Split("-")(0)) Then
                     Exit Sub
                 End If
                 SelectedNodeID_TextBox.Text = SelectedNodeID_TextBox.Text & "," & StartNodeID_DropDownList.Text.Split("-")(0)
@@ -472,7 +476,7 @@ Partial Class AlarmHistory_UPSCurrent
         MyBase.InitializeCulture()
 
         ' Get the language from the browser
-        Dim lang As String = Request.UserLanguages(0)
+        Dim lang As String = globalObject.FirstUserLanguage(Request)
 
         ' InitializeCulture runs before the event handlers, so the culture set here governs the
         ' date parsing in them.

@@ -278,7 +278,7 @@ Public Class Graph_Diagnostic_WSTM
             ' Dates are parsed with the browser's first language when it names a specific culture
             ' (contains "-"), else with the current culture. They are then rewritten in en-US
             ' form, so a day-first "dd.MM.yyyy HH:mm" entry reaches SQL as "M/d/yyyy h:mm:ss tt".
-            CurrentThreadCulture = Request.UserLanguages(0)
+            CurrentThreadCulture = globalObject.FirstUserLanguage(Request)
             If CurrentThreadCulture.Contains("-") = True Then
                 startDT = DateTime.Parse(StartDate, New CultureInfo(CurrentThreadCulture))
             Else
@@ -347,7 +347,7 @@ Public Class Graph_Diagnostic_WSTM
                     'if rowcount is 0 then no data is selected for the id and hence continue
                     Continue For
                 Else
-                    Dim DT As DataTable = GetData(nodeId, StartDT_TextBox.Text, EndDT_TextBox.Text, RemainingSeriesName, DT_view)
+                    Dim DT As DataTable = GetData(nodeId, StartDate, EndDate, RemainingSeriesName, DT_view)
                     ' The name is "<nodeId>-<name from column 4>", e.g. "12-Boiler". The tooltip
                     ' recovers the node id as the text before the first "-".
                     strSeriesName = nodeId & "-" & RemainingSeriesName
@@ -388,6 +388,7 @@ Public Class Graph_Diagnostic_WSTM
             Next
             Chart1.Series.EndUpdate()
         Catch ex As Exception
+            Chart1.Series.EndUpdate()
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
             ErrorDisplay_Label.Text = globalObject.Error_Message
         End Try
@@ -402,10 +403,10 @@ Public Class Graph_Diagnostic_WSTM
             Else
                 Chart1.PrimaryYAxis.RangeType = ChartAxisRangeType.Set
 
-                ' The fixed range runs from Min to Max with a step of Max/10. Min 0 and Max 500
-                ' step by 50. Blank or non-numeric text makes CDbl throw; the catch logs it and
+                ' The fixed range runs from Min to Max in ten steps. Min 100 and Max 110
+                ' step by 1. Blank or non-numeric text makes CDbl throw; the catch logs it and
                 ' shows the error label.
-                Chart1.PrimaryYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), CDbl(Max_TextBox.Text) / 10)
+                Chart1.PrimaryYAxis.Range = New MinMaxInfo(CDbl(Min_TextBox.Text), CDbl(Max_TextBox.Text), (CDbl(Max_TextBox.Text) - CDbl(Min_TextBox.Text)) / 10)
             End If
         Catch ex As Exception
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
@@ -452,7 +453,8 @@ Public Class Graph_Diagnostic_WSTM
                 NODEID_DataTable.Rows.Add(NewDataRow)
             Next
 
-            ' The X range is reset per node to the same date span used in UpdateChartUserSettings.
+            ' The X range is reset per node to the window that was read, hours included, which
+            ' replaces the whole-day span of UpdateChartUserSettings.
             Chart1.PrimaryXAxis.RangeType = ChartAxisRangeType.Set
             Dim StartDate1 As Date = CDate(StartDate)
             Dim EndDate1 As Date = CDate(EndDate)
@@ -842,7 +844,7 @@ Public Class Graph_Diagnostic_WSTM
 
             Dim EndDate As String
             Dim StartDate As String
-            CurrentThreadCulture = Request.UserLanguages(0)
+            CurrentThreadCulture = globalObject.FirstUserLanguage(Request)
 
             StartDate = StartDT_TextBox.Text
             EndDate = EndDT_TextBox.Text
@@ -938,7 +940,7 @@ Public Class Graph_Diagnostic_WSTM
         End If
         'Add the node Id to the SelectedNodeID_TextBox
         If SelectedNodeID_TextBox.Text <> "" Then
-            If SelectedNodeID_TextBox.Text.Contains(StartNodeID_DropDownList.Text.Split("-"c)(0)) Then
+            If SelectedNodeID_TextBox.Text.Split(","c).Contains(StartNodeID_DropDownList.Text.Split("-"c)(0)) Then
                 Exit Sub         'nodeId Already exists in the selection window
             End If
             SelectedNodeID_TextBox.Text = (SelectedNodeID_TextBox.Text & "," & StartNodeID_DropDownList.Text.Split("-"c)(0))

@@ -10,7 +10,7 @@ Public Class AdminTests
         Return web
     End Function
 
-    Private Shared ReadOnly RunDir As String = If(Environment.GetEnvironmentVariable("RUN_DIR"), "../../run")
+    Friend Shared ReadOnly RunDir As String = If(Environment.GetEnvironmentVariable("RUN_DIR"), "../../run")
 
     <Fact>
     Public Sub SavingDeviceTypesStoresTheListShowsTheirTabsAndWritesTheLandingPage()
@@ -36,6 +36,14 @@ Public Class AdminTests
         Assert.Contains("href=""Default_Freezer.aspx""", web.Html)
         Assert.DoesNotContain("href=""Default_ST.aspx""", web.Html)
         Assert.Contains("Response.Redirect(""Default_Freezer.aspx"")", IO.File.ReadAllText(IO.Path.Combine(RunDir, "C:", "wgrlog", "default.aspx")))
+
+        ' The first type checked, TALVITRA/WTR here, names the landing page.
+        values(web.FieldName("DeviceType_CheckBoxList$1")) = Nothing : values(web.FieldName("DeviceType_CheckBoxList$3")) = Nothing
+        values(web.FieldName("DeviceType_CheckBoxList$0")) = "TALVITRA/WTR"
+        values(web.FieldName("DeviceType_CheckBoxList$2")) = "WSTM"
+        web.Post("Update_Button", values)
+        Assert.Equal(";TALVITRA/WTR;WSTM", Db.Query("SELECT Modem_PhoneNum FROM dbo.SiteSettings").Rows(0)(0))
+        Assert.Contains("Response.Redirect(""Default_TALVITRA.aspx"")", IO.File.ReadAllText(IO.Path.Combine(RunDir, "C:", "wgrlog", "default.aspx")))
     End Sub
 
     <Fact>

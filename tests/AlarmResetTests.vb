@@ -35,6 +35,7 @@ Public Class AlarmResetTests
         Dim web As New WebSession()
         web.Get("AlarmReset_ST.aspx")
         web.Post("Button1")
+        Assert.Contains("<td>Trap Five</td><td>10</td><td>0</td>", web.Html)
         Assert.Equal("001", Flags(10))
         Assert.Equal("001", Flags(11))
         Assert.Equal("001", Flags(12))

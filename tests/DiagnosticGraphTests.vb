@@ -28,6 +28,10 @@ Public Class DiagnosticGraphTests
         web.Post("Add_Button", GraphPageTests.Window("11,12"))
         Assert.Equal("WBM Node Sequence/RSSI Status Graph: 12-UPS1_Bank1_Bat2_Sequence, 11-UPS1_Bank1_Bat1_Sequence, 12-UPS1_Bank1_Bat2_RSSI, 11-UPS1_Bank1_Bat1_RSSI",
                      GraphPageTests.ChartText(web.Html))
+        ' Reset Zoom builds the chart again in the same request; its points stay where they were.
+        Dim spots = GraphPageTests.Spots(web.Html)
+        web.Post("ResetZoom_Button", GraphPageTests.Window("11,12"))
+        Assert.Equal(spots, GraphPageTests.Spots(web.Html))
         web.Get("Graph_BTRS_WBM.aspx?CR=1&SID=1&NID=13&SD=3/5/2024&ED=3/6/2024")
         Assert.Equal("WBM Node Sequence/RSSI Status Graph: 13-UPS1_Bank2_Bat1_Sequence, 13-UPS1_Bank2_Bat1_RSSI", GraphPageTests.ChartText(web.Html))
     End Sub
@@ -50,6 +54,10 @@ Public Class DiagnosticGraphTests
         choice("Bank_DropDownList") = "ALL"
         web.Post("Add_Button", choice)
         Assert.Equal("WBM Node Packet Graph: 13-UPS1_Bank2_Bat1, 12-UPS1_Bank1_Bat2, 11-UPS1_Bank1_Bat1", GraphPageTests.ChartText(web.Html))
+        choice("Temperature_CheckBox") = "on" : choice("Resistance_CheckBox") = "on"
+        web.Post("Add_Button", choice)
+        Assert.Contains("12-UPS1_Bank1_Bat2_Temperature", GraphPageTests.ChartText(web.Html))
+        Assert.Contains("13-UPS1_Bank2_Bat1_Resistance", GraphPageTests.ChartText(web.Html))
 
         ' The export reads the dates without their hours.
         choice("EndDT_TextBox") = "3/6/2024"
@@ -86,6 +94,14 @@ Public Class DiagnosticGraphTests
         web.Post("Add_Button", choice)
         Assert.Equal("WFM Node Packet Graph: 200-Freezer 200, 100-Freezer 100", GraphPageTests.ChartText(web.Html))
         Assert.Equal(3, GraphPageTests.Tips(web.Html).Length)
+
+        ' Each reading box adds its series. On the log scale a packet without that reading is left
+        ' out, not the whole freezer.
+        Db.Execute("INSERT INTO dbo.WTRReadings (NodeID, Timestamp, Reading2, Reading4, Reading5) VALUES (100, @p0, 2.5, 1, -19)", New DateTime(2024, 3, 5, 12, 0, 0))
+        choice("DoorSwitch_CheckBox") = "on" : choice("LS_CheckBox") = "on" : choice("Log_CheckBox") = "on"
+        web.Post("Add_Button", choice)
+        Assert.Contains("100-Freezer 100_DoorSwitch", GraphPageTests.ChartText(web.Html))
+        Assert.Contains("100-Freezer 100_Lowstage Current", GraphPageTests.ChartText(web.Html))
 
         choice("EndDT_TextBox") = "3/6/2024"
         web.Post("Export_Button", choice)

@@ -20,6 +20,11 @@ Public Class GraphPageTests
         Return Regex.Matches(html, "<area [^>]*title=""([^""]*)""").Cast(Of Match).Select(Function(m) Net.WebUtility.HtmlDecode(m.Groups(1).Value)).ToArray()
     End Function
 
+    ''' <summary>Where the chart's points are: the coordinates "x,y,r" of their tooltip areas.</summary>
+    Public Shared Function Spots(ByVal html As String) As String()
+        Return Regex.Matches(html, "<area [^>]*coords=""([^""]*)""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray()
+    End Function
+
     Private Shared Sub AddBankCurrents()
         Db.Clear(";WBC")
         Db.Execute("INSERT INTO dbo.NodeSettings (NodeID, DeviceID, DeviceDetail, DeviceType, description, Units) VALUES " &
@@ -60,15 +65,20 @@ Public Class GraphPageTests
     End Sub
 
     <Fact>
-    Public Sub BankCurrentReportWritesTheChartIntoTheGivenFolder()
+    Public Sub BankCurrentReportWritesTheChartIntoTheReportFolderOnly()
         AddBankCurrents()
+        Dim web As New WebSession()
+        Dim picture = IO.Path.Combine(AdminTests.RunDir, "C:", "wgrlog", "NodeReading_7_1-2.png")
+        IO.File.Delete(picture)
+        web.Get("Graph_UPSCurrent.aspx?CR=1&SID=7&NID=1-2&FP=" & Uri.EscapeDataString("C:\wgrlog") & "&SD=3/5/2024&ED=3/6/2024")
+        Assert.Equal("UPS Bank Current Graph: 2-Bank 2, 1-Bank 1", ChartText(web.Html))
+        Assert.Equal({&H89, &H50, &H4E, &H47}, IO.File.ReadAllBytes(picture).Take(4).Select(Function(b) CInt(b)))
+
+        ' A folder outside the report folder gets no picture.
         Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "talvitra-report-" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(folder)
-        Dim web As New WebSession()
         web.Get("Graph_UPSCurrent.aspx?CR=1&SID=7&NID=1-2&FP=" & Uri.EscapeDataString(folder) & "&SD=3/5/2024&ED=3/6/2024")
-        Assert.Equal("UPS Bank Current Graph: 2-Bank 2, 1-Bank 1", ChartText(web.Html))
-        Dim picture = IO.File.ReadAllBytes(IO.Path.Combine(folder, "NodeReading_7_1-2.png"))
-        Assert.Equal({&H89, &H50, &H4E, &H47}, picture.Take(4).Select(Function(b) CInt(b)))
+        Assert.False(IO.File.Exists(IO.Path.Combine(folder, "NodeReading_7_1-2.png")))
     End Sub
 
     Private Shared Sub AddTraps()
@@ -89,6 +99,12 @@ Public Class GraphPageTests
         web.Post("Update_Button", Window("5,6"))
         Assert.Equal("WSTM Node Packet Graph: 6-Trap 6, 5-Trap 5", ChartText(web.Html))
         Assert.Equal(3, Tips(web.Html).Length)
+
+        ' Over two days, a reading of the second day lies inside the picture, as the first day's do.
+        Db.AddRows("WTRReadings", "Reading3", (50, "2024-03-06 12:00", 152D))
+        web.Post("Update_Button", Window("5", "3/5/2024", "3/6/2024"))
+        Assert.Equal(3, Spots(web.Html).Length)
+        Assert.All(Spots(web.Html), Sub(spot) Assert.InRange(CInt(spot.Split(","c)(0)), 0, 900))
     End Sub
 
     <Fact>

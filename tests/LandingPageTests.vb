@@ -42,6 +42,12 @@ Public Class LandingPageTests
         Assert.Contains("TALVITRAReadings.xls", web.Headers("Content-Disposition"))
         Assert.StartsWith("NodeID" & vbTab & "Description" & vbTab & "Timestamp", web.Html)
         Assert.Contains("Freezer 6", web.Html)
+
+        ' A low battery raises the alarm though no limit is tripped.
+        Db.Execute("UPDATE dbo.NodeSettings SET UCL_Tripped = 0")
+        Db.Execute("INSERT INTO dbo.Node_Status_and_Health (NodeID, Timestamp, BatteryStatus) VALUES (1, @p0, 0)", DateTime.Now)
+        web.Get("Default_TALVITRA.aspx")
+        Assert.Equal("Red", AlarmColor(web.Html))
     End Sub
 
     <Fact>
@@ -60,6 +66,12 @@ Public Class LandingPageTests
         Assert.Contains("1.5    -Inactive", Row(web.Html, "300"))
         Assert.Equal("Lime", AlarmColor(web.Html))
 
+        ' A normally closed door switch that reads open raises the alarm, whichever device is read after it.
+        Db.Execute("UPDATE dbo.NodeSettings SET NodeDetail = 'BINARY-C/O' WHERE NodeID = 103")
+        web.Get("Default_Freezer.aspx")
+        Assert.Equal("Red", AlarmColor(web.Html))
+        Db.Execute("UPDATE dbo.NodeSettings SET NodeDetail = NULL WHERE NodeID = 103")
+
         Db.Execute("UPDATE dbo.NodeSettings SET LCL_Tripped = 1 WHERE NodeID = 300")
         web.Post("Export_Button")
         Assert.Contains("WFMReadings.xls", web.Headers("Content-Disposition"))
@@ -67,6 +79,21 @@ Public Class LandingPageTests
         Assert.Contains("Upper Ctl Limit", web.Html)
         web.Get("Default_Freezer.aspx")
         Assert.Equal("Red", AlarmColor(web.Html))
+    End Sub
+
+    <Fact>
+    Public Sub FreezerVerifyStatusOutlastsThePostback()
+        Db.Clear(";WFM")
+        Db.AddNode(100, 100, "WFM", "Freezer 100 LS", 0, 10) : Db.AddNode(101, 100, "WFM", "HS", 0, 10)
+        Db.AddNode(102, 100, "WFM", "Temp", -30, -10) : Db.AddNode(103, 100, "WFM", "Door", 0, 5)
+        Db.Execute("UPDATE dbo.NodeSettings SET SampleRate = 60, Precision = 1")
+        Db.Execute("UPDATE dbo.NodeSettings SET NodeConfigDetail = 'EnableVerify=True' WHERE NodeID = 102")
+        Packet(100, Recent, 1.5D, 0, 0, -20)
+        Dim web As New WebSession()
+        web.Get("Default_Freezer.aspx")
+        Assert.Contains("-20.0    -Verify", Row(web.Html, "100"))
+        web.Post("Export_Button")
+        Assert.Contains("-20.0    -Verify", web.Html)
     End Sub
 
     Private Shared Sub AddTraps()
@@ -101,6 +128,21 @@ Public Class LandingPageTests
         Assert.Contains("Trap 9", web.Html)
         web.Get("Default_ST.aspx")
         Assert.Equal("Red", AlarmColor(web.Html))
+    End Sub
+
+    <Fact>
+    Public Sub SteamTrapGridKeepsItsDefaultsWithoutTheSettingsKey()
+        AddTraps()
+        Dim key = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "src", "App_Data", "Registry", "LocalMachine", "software", "cypress")
+        IO.Directory.Move(key, key & ".away")
+        Try
+            Dim web As New WebSession()
+            web.Get("Default_ST.aspx")
+            Assert.Equal("Offline (Leaking)", Row(web.Html, "8", 1)(8))
+            Assert.Equal("Out of Range (OK)", Row(web.Html, "9", 1)(8))
+        Finally
+            IO.Directory.Move(key & ".away", key)
+        End Try
     End Sub
 
     <Fact>

@@ -90,6 +90,9 @@ Public Class TablePageTests
         Assert.Equal({"151.0000", "150.0000"}, {Row(web.Html, "3/5/2024 11:00:00 AM", 1)(2), Row(web.Html, "3/5/2024 10:00:00 AM", 1)(2)})
         Assert.DoesNotContain("160.0000", web.Html)
         Assert.DoesNotContain("152.0000", web.Html)
+        ' A window without readings empties the table.
+        web.Post("Update_Button", GraphPageTests.Window("5", "3/7/2024", "3/7/2024"))
+        Assert.DoesNotContain("151.0000", web.Html)
 
         web.Post("Export_Button", GraphPageTests.Window("5,6"))
         Assert.Contains("TableHistory_WSTM.xls", web.Headers("Content-Disposition"))
@@ -108,6 +111,27 @@ Public Class TablePageTests
         web.Html = page
         web.Post("Update_Button", GraphPageTests.Window("5,6", "4/2/2024", "4/2/2024"))
         Assert.Equal(2 * 25, Text.RegularExpressions.Regex.Matches(web.Html, "<tr><td").Count)
+    End Sub
+
+    <Fact>
+    Public Sub APickedNodeIsAddedBesideALongerIdThatHoldsItsDigits()
+        Db.Clear()
+        Db.AddNode(2, 2, "TALVITRA", "Freezer")
+        Db.Execute("INSERT INTO dbo.NodeSettings (NodeID, DeviceID, DeviceDetail, DeviceType, description, Units) VALUES " &
+                   "(3, 3, 'UPS', 'UPS', 'Bank 3', 'A'), (4, 4, 'UPS', 'UPS', 'UPS1_Bank1_Bat4', 'mV')")
+        Db.AddNode(5, 5, "WFM", "Freezer 5")
+        Db.Execute("INSERT INTO dbo.DeviceInfo (DeviceID, Name) VALUES (6, 'Trap 6')")
+        Dim web As New WebSession()
+        web.Get("Graph_BTRS_WBM.aspx")
+        web.Post("Login_Button", New Dictionary(Of String, String) From {{"UserName_TextBox", "master"}, {"Password_TextBox", "master"}})
+        For Each page In {("AlarmHistory.aspx", "2-Freezer"), ("Table_UPSCurrent.aspx", "3-Bank 3"), ("Table_UPSCurrent.2.aspx?DataType=WBC", "3-Bank 3"),
+                          ("Graph_UPSCurrent.aspx", "3-Bank 3"), ("Graph_BTRS_WBM.aspx", "4-UPS1_Bank1_Bat4"), ("Graph_Diagnostic_WFM.aspx", "5-Freezer 5"),
+                          ("WSTM_PACKET_Reading_Graph.aspx", "6-Trap 6")}
+            Dim id = page.Item2.Split("-"c)(0)
+            web.Get(page.Item1)
+            web.Post(Nothing, New Dictionary(Of String, String) From {{"SelectedNodeID_TextBox", "1" & id}, {"StartNodeID_DropDownList", page.Item2}}, "StartNodeID_DropDownList")
+            Assert.True(web.Html.Contains("value=""1" & id & "," & id & """"), page.Item1)
+        Next
     End Sub
 
     Private Shared Sub AddBankCurrents()
