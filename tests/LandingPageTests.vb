@@ -50,14 +50,19 @@ Public Class LandingPageTests
         Assert.Equal("Red", AlarmColor(web.Html))
     End Sub
 
-    <Fact>
-    Public Sub FreezerGridShowsEachDevicesStatusAndExports()
+    ''' <summary>WFM devices of four channels each (LS, HS, temperature, door), sampled every minute.</summary>
+    Private Shared Sub AddFreezers(ParamArray devices() As Integer)
         Db.Clear(";WFM")
-        For Each device In {100, 200, 300}
+        For Each device In devices
             Db.AddNode(device, device, "WFM", "Freezer " & device & " LS", 0, 10) : Db.AddNode(device + 1, device, "WFM", "HS", 0, 10)
             Db.AddNode(device + 2, device, "WFM", "Temp", -30, -10) : Db.AddNode(device + 3, device, "WFM", "Door", 0, 5)
         Next
         Db.Execute("UPDATE dbo.NodeSettings SET SampleRate = 60, Precision = 1")
+    End Sub
+
+    <Fact>
+    Public Sub FreezerGridShowsEachDevicesStatusAndExports()
+        AddFreezers(100, 200, 300)
         Packet(100, Recent, 1.5D, 0, 0, -5) : Packet(300, Old, 1.5D, 0, 0, -20)
         Dim web As New WebSession()
         web.Get("Default_Freezer.aspx")
@@ -83,10 +88,7 @@ Public Class LandingPageTests
 
     <Fact>
     Public Sub FreezerVerifyStatusOutlastsThePostback()
-        Db.Clear(";WFM")
-        Db.AddNode(100, 100, "WFM", "Freezer 100 LS", 0, 10) : Db.AddNode(101, 100, "WFM", "HS", 0, 10)
-        Db.AddNode(102, 100, "WFM", "Temp", -30, -10) : Db.AddNode(103, 100, "WFM", "Door", 0, 5)
-        Db.Execute("UPDATE dbo.NodeSettings SET SampleRate = 60, Precision = 1")
+        AddFreezers(100)
         Db.Execute("UPDATE dbo.NodeSettings SET NodeConfigDetail = 'EnableVerify=True' WHERE NodeID = 102")
         Packet(100, Recent, 1.5D, 0, 0, -20)
         Dim web As New WebSession()
