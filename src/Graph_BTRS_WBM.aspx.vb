@@ -44,7 +44,7 @@ Partial Public Class Graph_BTRS_WBM
 
             FillNodeList()
             Chart1.AutoTempFileCleanUp = True
-            Chart1.OutputFormat = CType(1, ImageProviderOutputFormat)
+            Chart1.OutputFormat = ImageProviderOutputFormat.ImageHandler
         End If
 
         ' Chart settings and series are rebuilt on every request, postbacks included. The chart is
@@ -132,7 +132,7 @@ Partial Public Class Graph_BTRS_WBM
         secYAxis.Range = New MinMaxInfo(0, 120, 20)
         secYAxis.HidePartialLabels = True
         secYAxis.OpposedPosition = False
-        secYAxis.LabelIntersectAction = CType(3, ChartLabelIntersectAction)
+        secYAxis.LabelIntersectAction = ChartLabelIntersectAction.MultipleRows
         secYAxis.ValueType = ChartValueType.Double
         secYAxis.Orientation = ChartOrientation.Vertical
         secYAxis.GridLineType.ForeColor = Color.LightGray
@@ -162,7 +162,7 @@ Partial Public Class Graph_BTRS_WBM
             'check if legend setting turn on
             If Legend_CheckBox.Checked = True Then
                 Chart1.Legend.Visible = True
-                Chart1.Legend.RepresentationType = CType(5, ChartLegendRepresentationType)
+                Chart1.Legend.RepresentationType = ChartLegendRepresentationType.Rectangle
                 Chart1.Legend.ShowSymbol = True
             Else
                 Chart1.Legend.Visible = False
@@ -307,7 +307,7 @@ Partial Public Class Graph_BTRS_WBM
                         Chart1.Series.Add(serie)
                         AddHandler Chart1.ChartFormatAxisLabel, AddressOf Chart1_ChartFormatAxisLabel_Temperature
                         serie.Style.Symbol.Size = New Size(3, 3)
-                        serie.Style.Symbol.Shape = CType(1, ChartSymbolShape)
+                        serie.Style.Symbol.Shape = ChartSymbolShape.Circle
                         serie.Style.Symbol.ResetColor()
                         serie.Style.Symbol.Color = serie.BackColor
                         serie.Style.DisplayText = False
@@ -405,7 +405,7 @@ Partial Public Class Graph_BTRS_WBM
                         Chart1.Series.Add(serie)
                         AddHandler Chart1.ChartFormatAxisLabel, AddressOf Chart1_ChartFormatAxisLabel_Battery
                         serie.Style.Symbol.Size = New Size(3, 3)
-                        serie.Style.Symbol.Shape = CType(1, ChartSymbolShape)
+                        serie.Style.Symbol.Shape = ChartSymbolShape.Circle
                         serie.Style.Symbol.ResetColor()
                         serie.Style.Symbol.Color = serie.BackColor
                         serie.Style.DisplayText = False
@@ -520,7 +520,7 @@ Partial Public Class Graph_BTRS_WBM
                         Chart1.Series.Add(serie)
                         AddHandler Chart1.ChartFormatAxisLabel, AddressOf Chart1_ChartFormatAxisLabel_Sequence
                         serie.Style.Symbol.Size = New Size(3, 3)
-                        serie.Style.Symbol.Shape = CType(1, ChartSymbolShape)
+                        serie.Style.Symbol.Shape = ChartSymbolShape.Circle
                         serie.Style.Symbol.ResetColor()
                         serie.Style.Symbol.Color = serie.BackColor
                         serie.Style.DisplayText = False
@@ -618,7 +618,7 @@ Partial Public Class Graph_BTRS_WBM
                         Chart1.Series.Add(serie)
                         AddHandler Chart1.ChartFormatAxisLabel, AddressOf Chart1_ChartFormatAxisLabel_RSSI
                         serie.Style.Symbol.Size = New Size(3, 3)
-                        serie.Style.Symbol.Shape = CType(1, ChartSymbolShape)
+                        serie.Style.Symbol.Shape = ChartSymbolShape.Circle
                         serie.Style.Symbol.ResetColor()
                         serie.Style.Symbol.Color = serie.BackColor
                         serie.Style.DisplayText = False
