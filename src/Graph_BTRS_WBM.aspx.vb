@@ -175,8 +175,8 @@ Partial Public Class Graph_BTRS_WBM
             'get the X range manually
             Dim StartDateX As Date = CDate(StartDT_TextBox.Text)
             Dim EndDateX As Date = CDate(EndDT_TextBox.Text)
-            Dim xMin As Double = StartDateX.AddSeconds(0).ToOADate
-            Dim xMax As Double = EndDateX.AddSeconds(0).ToOADate
+            Dim xMin As Double = StartDateX.ToOADate
+            Dim xMax As Double = EndDateX.ToOADate
             Dim intervalX As Double = (xMax - xMin) / 10
             Chart1.PrimaryXAxis.Range = New MinMaxInfo(xMin, xMax, intervalX)
 
@@ -784,8 +784,8 @@ Partial Public Class Graph_BTRS_WBM
             'get the X range manually
             Dim StartDateX As Date = StartDate
             Dim EndDateX As Date = EndDate
-            Dim xMin As Double = StartDateX.AddSeconds(0).ToOADate
-            Dim xMax As Double = EndDateX.AddSeconds(0).ToOADate
+            Dim xMin As Double = StartDateX.ToOADate
+            Dim xMax As Double = EndDateX.ToOADate
             Dim intervalX As Double = (xMax - xMin) / 10
             Chart1.PrimaryXAxis.Range = New MinMaxInfo(xMin, xMax, intervalX)
 

@@ -247,8 +247,8 @@ Partial Class Graph_Diagnostic_UPS
 
             StartDTIme = StartDT_TextBox.Text
             EndDTIme = EndDT_TextBox.Text
-            start = StartDTIme.AddSeconds(0).ToOADate()
-            ennd = EndDTIme.AddSeconds(0).ToOADate()
+            start = StartDTIme.ToOADate()
+            ennd = EndDTIme.ToOADate()
 
             Dim noOfTicks As Integer
             noOfTicks = 10
@@ -891,8 +891,8 @@ Partial Class Graph_Diagnostic_UPS
             StartDTIme = StartDate
             'ENDING DATE TIME OF MAX X AXIS
             EndDTIme = EndDate
-            start = StartDTIme.AddSeconds(0).ToOADate()
-            ennd = EndDTIme.AddSeconds(0).ToOADate()
+            start = StartDTIme.ToOADate()
+            ennd = EndDTIme.ToOADate()
             Dim noOfTicks As Integer
             noOfTicks = 10
 

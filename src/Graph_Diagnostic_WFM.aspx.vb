@@ -297,8 +297,8 @@ Public Class Graph_Diagnostic_WFM
 
             ' These are OLE Automation dates counted in days, not minutes. The textboxes hold only
             ' a date, so the range runs from midnight to midnight.
-            Dim FromInMinitues As Double = FromDate.AddSeconds(0).ToOADate
-            Dim ToInMinitues As Double = ToDate.AddSeconds(0).ToOADate
+            Dim FromInMinitues As Double = FromDate.ToOADate
+            Dim ToInMinitues As Double = ToDate.ToOADate
 
             Dim TotalSeconds As Double = (ToInMinitues - FromInMinitues) / 10
             Chart1.PrimaryXAxis.Range = New MinMaxInfo(FromInMinitues, ToInMinitues, TotalSeconds)
@@ -1048,8 +1048,8 @@ Public Class Graph_Diagnostic_WFM
             Chart1.PrimaryXAxis.RangeType = ChartAxisRangeType.Set
             Dim FromDate As DateTime = StartDate
             Dim ToDate As DateTime = EndDate
-            Dim FromInMinitues As Double = FromDate.AddSeconds(0).ToOADate
-            Dim ToInMinitues As Double = ToDate.AddSeconds(0).ToOADate
+            Dim FromInMinitues As Double = FromDate.ToOADate
+            Dim ToInMinitues As Double = ToDate.ToOADate
             Dim TotalSeconds As Double = (ToInMinitues - FromInMinitues) / 10
             Chart1.PrimaryXAxis.Range = New MinMaxInfo(FromInMinitues, ToInMinitues, TotalSeconds)
             Return GraphDataTable

@@ -159,8 +159,8 @@ Partial Class Graph_UPSCurrent
             Dim evalStartDT As DateTime = CDate(StartDT_TextBox.Text)
             Dim evalEndDT As DateTime = CDate(EndDT_TextBox.Text)
 
-            Dim startRange As Double = evalStartDT.AddSeconds(0).ToOADate
-            Dim endRange As Double = evalEndDT.AddSeconds(0).ToOADate
+            Dim startRange As Double = evalStartDT.ToOADate
+            Dim endRange As Double = evalEndDT.ToOADate
             Dim range As Double = (endRange - startRange) / 15
 
             Chart1.PrimaryXAxis.Range = New Syncfusion.Windows.Forms.Chart.MinMaxInfo(startRange, endRange, range)
@@ -449,8 +449,8 @@ Partial Class Graph_UPSCurrent
             Dim evalStartDT As DateTime = CDate(StartDate)
             Dim evalEndDT As DateTime = CDate(EndDate)
 
-            Dim startRange As Double = evalStartDT.AddSeconds(0).ToOADate
-            Dim endRange As Double = evalEndDT.AddSeconds(0).ToOADate
+            Dim startRange As Double = evalStartDT.ToOADate
+            Dim endRange As Double = evalEndDT.ToOADate
             Dim range As Double = (endRange - startRange) / 15
 
             Chart1.PrimaryXAxis.Range = New Syncfusion.Windows.Forms.Chart.MinMaxInfo(startRange, endRange, range)

@@ -214,8 +214,8 @@ Public Class Graph_Diagnostic_WSTM
             ' the chosen hours.
             Dim StartDate As Date = CDate(StartDT_TextBox.Text)
             Dim EndDate As Date = CDate(EndDT_TextBox.Text)
-            Dim min As Double = StartDate.AddSeconds(0).ToOADate()
-            Dim max As Double = EndDate.AddSeconds(0).ToOADate
+            Dim min As Double = StartDate.ToOADate()
+            Dim max As Double = EndDate.ToOADate
             ' Ten divisions across the whole-day span. One day is 1.0 in OADate units, so the
             ' interval is 0.1, i.e. 2.4 hours.
             Dim interval As Double = (max - min) / 10
@@ -458,8 +458,8 @@ Public Class Graph_Diagnostic_WSTM
             Chart1.PrimaryXAxis.RangeType = ChartAxisRangeType.Set
             Dim StartDate1 As Date = CDate(StartDate)
             Dim EndDate1 As Date = CDate(EndDate)
-            Dim min As Double = StartDate1.AddSeconds(0).ToOADate()
-            Dim max As Double = EndDate1.AddSeconds(0).ToOADate
+            Dim min As Double = StartDate1.ToOADate()
+            Dim max As Double = EndDate1.ToOADate
             Dim interval As Double = (max - min) / 10
 
             Chart1.PrimaryXAxis.Range = New MinMaxInfo(min, max, interval)
