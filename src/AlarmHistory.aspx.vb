@@ -94,7 +94,7 @@ Partial Class AlarmHistory
 
             ' A trailing comma makes the last element empty. For example, "12,15," splits into
             ' "12", "15", "" and is rejected.
-            If (CStr(NodeIDArray(NodeIDArray.Length - 1))) = "" Then
+            If NodeIDArray(NodeIDArray.Length - 1) = "" Then
                 Return False
             Else
                 Return True

@@ -598,36 +598,36 @@ Partial Class Default_Freezer
 
             ' Delta1 holds the node's precision here, and -1 shows the stored text unformatted.
             ' For example, 4.567 with precision 1 becomes "4.6    -OK".
-            If Delta1 <> -1 And CType(currentRecord.GetValue("Reading1"), Object) IsNot System.DBNull.Value Then
+            If Delta1 <> -1 And currentRecord.GetValue("Reading1") IsNot System.DBNull.Value Then
                 CellContent = FormatNumber(currentRecord.GetValue("Reading1"), Delta1, , , ) + "    -" + Stat1
                 If e.TableCellIdentity.Column.Name = "Reading1" Then
                     CType(e.Style, GridStyleInfo).CellValue = CellContent
                 End If
-            ElseIf Delta1 = -1 And CType(currentRecord.GetValue("Reading1"), Object) IsNot System.DBNull.Value Then
+            ElseIf Delta1 = -1 And currentRecord.GetValue("Reading1") IsNot System.DBNull.Value Then
                 CellContent = CType(currentRecord.GetValue("Reading1"), String) + "    -" + Stat1
                 If e.TableCellIdentity.Column.Name = "Reading1" Then
                     CType(e.Style, GridStyleInfo).CellValue = CellContent
                 End If
             End If
 
-            If Delta2 <> -1 And CType(currentRecord.GetValue("Reading2"), Object) IsNot System.DBNull.Value Then
+            If Delta2 <> -1 And currentRecord.GetValue("Reading2") IsNot System.DBNull.Value Then
                 CellContent = FormatNumber(currentRecord.GetValue("Reading2"), Delta2, , , ) + "    -" + Stat2
                 If e.TableCellIdentity.Column.Name = "Reading2" Then
                     CType(e.Style, GridStyleInfo).CellValue = CellContent
                 End If
-            ElseIf Delta2 = -1 And CType(currentRecord.GetValue("Reading2"), Object) IsNot System.DBNull.Value Then
+            ElseIf Delta2 = -1 And currentRecord.GetValue("Reading2") IsNot System.DBNull.Value Then
                 CellContent = CType(currentRecord.GetValue("Reading2"), String) + "    -" + Stat2
                 If e.TableCellIdentity.Column.Name = "Reading2" Then
                     CType(e.Style, GridStyleInfo).CellValue = CellContent
                 End If
             End If
 
-            If Delta5 <> -1 And CType(currentRecord.GetValue("Reading5"), Object) IsNot System.DBNull.Value Then
+            If Delta5 <> -1 And currentRecord.GetValue("Reading5") IsNot System.DBNull.Value Then
                 CellContent = FormatNumber(currentRecord.GetValue("Reading5"), Delta5, , , ) + "    -" + Stat5
                 If e.TableCellIdentity.Column.Name = "Reading5" Then
                     CType(e.Style, GridStyleInfo).CellValue = CellContent
                 End If
-            ElseIf Delta5 = -1 And CType(currentRecord.GetValue("Reading5"), Object) IsNot System.DBNull.Value Then
+            ElseIf Delta5 = -1 And currentRecord.GetValue("Reading5") IsNot System.DBNull.Value Then
                 CellContent = CType(currentRecord.GetValue("Reading5"), String) + "    -" + Stat5
                 If e.TableCellIdentity.Column.Name = "Reading5" Then
                     CType(e.Style, GridStyleInfo).CellValue = CellContent
