@@ -129,14 +129,14 @@ Partial Class admin
             Dim ExecuteCmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(strSql, connection)
             ExecuteCmd.Parameters.AddWithValue("@StartDT", StartDT_TextBox.Text)
             ExecuteCmd.Parameters.AddWithValue("@EndDT", EndDT_TextBox.Text)
-            Dim rowCount As Object = ExecuteCmd.ExecuteScalar()
+            ExecuteCmd.ExecuteScalar()
             ExecuteCmd = Nothing
 
             strSql = "DELETE FROM [dbo].[Diagnostic] where [Timestamp] between @StartDT and @EndDT"
             Dim ExecuteCmd1 As SqlClient.SqlCommand = New SqlClient.SqlCommand(strSql, connection)
             ExecuteCmd1.Parameters.AddWithValue("@StartDT", StartDT_TextBox.Text)
             ExecuteCmd1.Parameters.AddWithValue("@EndDT", EndDT_TextBox.Text)
-            Dim rowCount1 As Object = ExecuteCmd1.ExecuteScalar()
+            ExecuteCmd1.ExecuteScalar()
             ExecuteCmd1 = Nothing
 
             connection.Close()
@@ -229,7 +229,7 @@ Partial Class admin
                 strSql = "Update [dbo].[SiteSettings]" & "Set Modem_PhoneNum=@Modem_PhoneNum"
                 Dim ExecuteCmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(strSql, connection)
                 ExecuteCmd.Parameters.AddWithValue("@Modem_PhoneNum", outStr)
-                Dim rowCount As Object = ExecuteCmd.ExecuteScalar()
+                ExecuteCmd.ExecuteScalar()
                 connection.Close()
             End Using
 

@@ -33,7 +33,7 @@ Partial Class AlarmReset_ST
             Using conn As New SqlConnection(constr)
                 conn.Open()
                 Dim cmd As New SqlCommand(sqlQuery, conn)
-                Dim RowsAffected As Object = cmd.ExecuteScalar()
+                cmd.ExecuteScalar()
                 cmd = Nothing
                 conn.Close()
             End Using
@@ -47,7 +47,6 @@ Partial Class AlarmReset_ST
     End Sub
 
     Protected Sub GridView1_RowCommand(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewCommandEventArgs) Handles GridView1.RowCommand
-        Dim commandName As String = e.CommandName
         ' CommandArgument is read as the row index; a non-numeric argument throws here, outside
         ' any Try.
         Dim rowIndex As Integer = Integer.Parse(CStr(e.CommandArgument))
@@ -71,7 +70,7 @@ Partial Class AlarmReset_ST
                 Dim cmd As New SqlCommand(sqlQuery, conn)
                 ' A Nothing id is sent as an empty string.
                 cmd.Parameters.AddWithValue("@NodeID", If(NodeID, ""))
-                Dim RowsAffected As Object = cmd.ExecuteScalar()
+                cmd.ExecuteScalar()
                 cmd = Nothing
                 conn.Close()
             End Using
