@@ -121,11 +121,9 @@ Partial Class AlarmHistory
         Dim Startdate As DateTime
         Dim enddt As String
         Dim CurrentLanguage As String
-        Dim NodeData As String
         Dim NodeArray As List(Of Integer)
         Dim sSQLQuery As String
         sSQLQuery = ""
-        NodeData = ""
         Dim strstartdate As String
         Dim strenddate As String
 

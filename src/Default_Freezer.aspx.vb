@@ -49,10 +49,6 @@ Partial Class Default_Freezer
     Dim BatteryVoltageTripLimit As Integer = 0
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim strConnString As String = System.Configuration.ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
-        Dim i As Integer
-        Dim mystring As String = ""
-        Dim NodeID As Integer = 0
         globalObject.Log("Enter Page_Load()", "TALVITRAWebApp", "Default.aspx.vb")
         Try
 
@@ -99,7 +95,6 @@ Partial Class Default_Freezer
             NodeList = globalObject.GetNodeInfoListFromDB()
 
             strSQL = "SELECT * FROM WTRExcursionDetect where NodeID in (Select NodeID from Nodesettings where DeviceDetail='WFM') "
-            Dim RetVal01 As Integer
             Dim AlarmStatus As Boolean = False
             Dim BinValue As Boolean
             Dim BinType As String
@@ -219,7 +214,6 @@ Partial Class Default_Freezer
     End Function
     Private Function GetCurrentNodeInfo(ByVal NodeID As Integer) As Integer
         Dim i As Integer
-        Dim Delta As Integer
         Try
 
             CurrentNodeInfo.Precision = 0
@@ -254,7 +248,6 @@ Partial Class Default_Freezer
     End Function
     Private Function IsVerifyEnabled(ByVal NodeID As Integer) As Boolean
         Dim i As Integer
-        Dim VerifyEnable As Boolean
         Try
             i = 0
             For i = 0 To NodeList.Length - 1
@@ -298,7 +291,6 @@ Partial Class Default_Freezer
         ' Dates, not text, go to SQL Server, so neither side's date format can misread them.
         Dim EndDayStr As Date
         Dim StartDayStr As Date = Now.AddDays(-2)
-        Dim RecordCount As Integer = 0
         EndDayStr = Now
         Dim conn As SqlConnection = Nothing
 
@@ -334,7 +326,6 @@ Partial Class Default_Freezer
                 command.Parameters.AddWithValue("@NodeID" & NodeID, NodeList(NodeID))
             Next
             Dim sqlReader As SqlDataReader = command.ExecuteReader()
-            RecordCount = 0
 
             Do While sqlReader.Read()
 
@@ -403,10 +394,8 @@ Partial Class Default_Freezer
     ''' </summary>
     Protected Sub GridGroupingControl_WFM_QueryCellStyleInfo(ByVal sender As Object, ByVal e As GridTableCellStyleInfoEventArgs) Handles GridGroupingControl_WFM.QueryCellStyleInfo
         Dim CellContent As String = ""
-        Dim Count As Integer = 0
         Dim Delta1 As Integer
         Dim Delta2 As Integer
-        Dim LastKnownDate As Date
         Dim Stat1 As String
         Dim Stat2 As String
         Dim Stat5 As String
@@ -415,10 +404,6 @@ Partial Class Default_Freezer
         Dim Result5 As String
         Dim Result6 As String
 
-        Dim Precision1 As Integer = 0
-        Dim Precision2 As Integer = 0
-        Dim Precision3 As Integer = 0
-        Dim Precision4 As Integer = 0
         Dim NodeDetail1 As String = ""
         Dim NodeDetail2 As String = ""
         Dim NodeDetail3 As String = ""
@@ -530,8 +515,6 @@ Partial Class Default_Freezer
             Delta2 = 0
             Dim Delta5 As Integer = 0
             Dim Delta6 As Integer = 0
-            Precision1 = 0
-            Precision2 = 0
             NodeDetail1 = ""
             NodeDetail2 = ""
             NodeDetail3 = ""

@@ -43,9 +43,6 @@ Partial Class Default_TALVITRA
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
-        Dim ConnectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
-        Dim strCriteria As String = ""
-        Dim BatteryStatus As Integer = 0
 
         globalObject.Log("Enter Page_Load()", "TALVITRAWebApp", ModuleName)
         Try
@@ -225,7 +222,6 @@ Partial Class Default_TALVITRA
                 sqlCmd.Parameters.AddWithValue("@Node" & CStr(idx), tempNodeList.Item(idx))
             Next
             Dim reader As SqlDataReader = sqlCmd.ExecuteReader()
-            Dim i As Integer = 0
             While (reader.Read())
                 ' Keys come from column 1, which is nodeid in the select list above; reordering
                 ' the columns would break this.

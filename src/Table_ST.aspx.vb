@@ -103,7 +103,6 @@ Public Class Table_ST
             Else
                 Dim str_ As String = ""
                 Dim NodeIDSelListCount As Integer
-                Dim strnodeids As String = ""
 
                 ' No sort is passed on the checkbox and dropdown paths, so the sort falls back to
                 ' NodeID ascending.
@@ -365,7 +364,6 @@ Public Class Table_ST
             Else
                 dNow = System.DateTime.Parse(strNow)
             End If
-            Dim strlocalNowDate As String = dNow.ToString(New CultureInfo("en-US"))
 
             If dLang.Contains("-") Then
                 dEnd = System.DateTime.Parse(strEnd, New CultureInfo(dLang))

@@ -79,7 +79,6 @@ Partial Class Table_UPSCurrent
 
         Try
             Dim Query As String = ""
-            Dim BuildingNumber As String = ""
 
             If Sortfield1 = "" Then
                 Sortfield1 = "NodeID"
@@ -341,7 +340,6 @@ Partial Class Table_UPSCurrent
                 StartTime = Date.Parse(start)
             End If
 
-            Dim startTimeConverted As String = StartTime.ToString(New System.Globalization.CultureInfo("en-US"))
 
             If language.Contains("-") Then
                 EndTime = Date.Parse(endtexte, New System.Globalization.CultureInfo(language))

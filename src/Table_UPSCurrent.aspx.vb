@@ -80,26 +80,18 @@ Partial Class AlarmHistory_UPSCurrent
         ''Get Connection String used to connect to the database.
 
         Dim connectionString As String = ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
-        Dim strNode As String
 
         'set-up counter
         Dim Counter As Integer
-        Dim CtrlLimit1 As Double
-        Dim CtrlLimit2 As Double
 
         'Create string of Start and End date time separated by comma to use in between for query
         Dim StartDateTime As Date
         Dim EndDateTime As Date
         Dim strEndDateTime As String
         Dim SstrCurrentTime As String
-        Dim strCurrentTime As String
-        Dim strLastDateTime As String
         Dim ndslt As List(Of Integer)
         Dim strSQL As String
-        Dim UpsChrgLimit As Double
-        Dim UpsDischrgLimit As Double
         Dim Result As String
-        Dim Result1 As String
         Dim strCulture As String
         Dim strStartDateTime As String
         Dim strNewEndDateTime As String
@@ -107,7 +99,6 @@ Partial Class AlarmHistory_UPSCurrent
 
         Try
             strSQL = ""
-            strNode = ""
 
             If Sortfield1 = "" Then
                 Sortfield1 = "NodeID"
@@ -298,11 +289,7 @@ Partial Class AlarmHistory_UPSCurrent
     Private Sub FillNodeList()
         StartNodeID_DropDownList.Items.Clear()
         StartNodeID_DropDownList.Items.Add("Select")
-        Dim rd As SqlDataReader
         Dim connectionString As String = ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
-        Dim NodeList As String = ""
-        Dim sqlConnec As SqlConnection
-        Dim sqlComm As SqlCommand
         Dim strSQL As String = ""
 
 
