@@ -259,14 +259,10 @@ Partial Public Class Graph_BTRS_WBM
             End If
             Dim edDate As String = EndDatetime.ToString(New CultureInfo("en-US"))
 
-            Dim queryFilter As String = ""
-            Dim numRows As Integer = 0
             Dim NodeIDListCol As List(Of Integer) = globalObject.GetNodeList(SelectedNodeID_TextBox.Text)
             Dim NodeOrderListCol As List(Of Integer) = NodeOrderlist(NodeIDListCol, stDate, edDate)
             Dim TotalNodes As Integer = 0
             Dim SelectedNodeID As Integer = 0
-            Dim bldRow As Integer = 0
-            Dim dict As New Dictionary(Of DateTime, Double)
             Dim DefaultSeriesName As String = ""
             Dim CommaNodeList As New System.Text.StringBuilder()
             For i As Integer = 0 To NodeOrderListCol.Count - 1
@@ -287,7 +283,6 @@ Partial Public Class Graph_BTRS_WBM
             For i As Integer = 0 To NodeOrderListCol.Count - 1
                 SelectedNodeID = NodeOrderListCol.Item(i)
                 DefaultSeriesName = ""
-                bldRow = 0
                 Dim dataView As DataView = dataTable.DefaultView
                 dataView.RowFilter = "NodeID=" & SelectedNodeID
                 Dim targetDataTable = dataView.ToTable()
@@ -354,14 +349,10 @@ Partial Public Class Graph_BTRS_WBM
             End If
             Dim edDate As String = EndDatetime.ToString(New CultureInfo("en-US"))
 
-            Dim queryFilter As String = ""
-            Dim numRows As Integer = 0
             Dim NodeIDListCol As List(Of Integer) = globalObject.GetNodeList(SelectedNodeID_TextBox.Text)
             Dim NodeOrderListCol As List(Of Integer) = NodeOrderlist(NodeIDListCol, stDate, edDate)
             Dim TotalNodes As Integer = 0
             Dim SelectedNodeID As Integer = 0
-            Dim bldRow As Integer = 0
-            Dim dict As New Dictionary(Of DateTime, Double)
             Dim DefaultSeriesName As String = ""
             Dim CommaNodeList As New System.Text.StringBuilder()
             For i As Integer = 0 To NodeOrderListCol.Count - 1
@@ -382,7 +373,6 @@ Partial Public Class Graph_BTRS_WBM
             For i As Integer = 0 To NodeOrderListCol.Count - 1
                 SelectedNodeID = NodeOrderListCol.Item(i)
                 DefaultSeriesName = ""
-                bldRow = 0
                 Dim dataView As DataView = dataTable.DefaultView
                 dataView.RowFilter = "NodeID=" & SelectedNodeID
                 Dim targetDataTable = dataView.ToTable()
@@ -453,14 +443,10 @@ Partial Public Class Graph_BTRS_WBM
                 EndDatetime = Date.Parse(EndDate)
             End If
             Dim edDate As String = EndDatetime.ToString(New CultureInfo("en-US"))
-            Dim queryFilter As String = ""
-            Dim numRows As Integer = 0
             Dim NodeIDListCol As List(Of Integer) = globalObject.GetNodeList(SelectedNodeID_TextBox.Text)
             Dim NodeOrderListCol As List(Of Integer) = NodeOrderlist(NodeIDListCol, stDate, edDate)
             Dim TotalNodes As Integer = 0
             Dim SelectedNodeID As Integer = 0
-            Dim bldRow As Integer = 0
-            Dim dict As New Dictionary(Of DateTime, Double)
             Dim DefaultSeriesName As String = ""
 
             Dim CommaNodeList As New System.Text.StringBuilder()
@@ -486,7 +472,6 @@ Partial Public Class Graph_BTRS_WBM
             For i As Integer = 0 To NodeOrderListCol.Count - 1
                 SelectedNodeID = NodeOrderListCol.Item(i)
                 DefaultSeriesName = ""
-                bldRow = 0
                 Dim dataView As DataView = dataTable.DefaultView
                 ' DefaultView is shared across iterations. ToTable copies the filtered rows, so
                 ' resetting RowFilter for the next node leaves this node's table intact.
@@ -565,14 +550,10 @@ Partial Public Class Graph_BTRS_WBM
             End If
             Dim edDate As String = EndDatetime.ToString(New CultureInfo("en-US"))
 
-            Dim queryFilter As String = ""
-            Dim numRows As Integer = 0
             Dim NodeIDListCol As List(Of Integer) = globalObject.GetNodeList(SelectedNodeID_TextBox.Text)
             Dim NodeOrderListCol As List(Of Integer) = NodeOrderlist(NodeIDListCol, stDate, edDate)
             Dim TotalNodes As Integer = 0
             Dim SelectedNodeID As Integer = 0
-            Dim bldRow As Integer = 0
-            Dim dict As New Dictionary(Of DateTime, Double)
             Dim DefaultSeriesName As String = ""
 
             Dim CommaNodeList As New System.Text.StringBuilder()
@@ -594,7 +575,6 @@ Partial Public Class Graph_BTRS_WBM
             For i As Integer = 0 To NodeOrderListCol.Count - 1
                 SelectedNodeID = NodeOrderListCol.Item(i)
                 DefaultSeriesName = ""
-                bldRow = 0
                 Dim dataView As DataView = dataTable.DefaultView
                 dataView.RowFilter = "NodeID=" & SelectedNodeID
                 Dim targetDataTable = dataView.ToTable()
@@ -683,7 +663,6 @@ Partial Public Class Graph_BTRS_WBM
             datatable.Columns.Add(New DataColumn("Y"))
             Dim datarow As DataRow
 
-            Dim queryfilter As String = ""
             Dim dict2 As New Dictionary(Of DateTime, Double)
 
             Dim DataCount As Integer = Node_DataTable.Rows.Count
@@ -800,9 +779,7 @@ Partial Public Class Graph_BTRS_WBM
 
     Private Function GetTotalRowCount(ByVal NodeID As Integer, ByVal STDatetime As String, ByVal EndDatetime As String) As Integer
         Dim TotalNodes As Integer = 0
-        Dim seriesQuery As New System.Text.StringBuilder
         Dim queryFilter As String = ""
-        Dim NodeIDListCol As New List(Of Integer)
 
         queryFilter = "SELECT BatteryStatus " &
             " FROM [dbo].[NodeStatus] " &
@@ -948,7 +925,6 @@ Partial Public Class Graph_BTRS_WBM
             End If
         Next
 
-        Dim connectionstring As String = System.Configuration.ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
         Dim query As String = ""
         Dim NodeOrderListCol As New List(Of Integer)
 
@@ -1163,7 +1139,6 @@ Partial Public Class Graph_BTRS_WBM
             Else
                 STDatetime = Date.Parse(STDtime)
             End If
-            Dim stDate As String = STDatetime.ToString(New CultureInfo("en-US"))
             If cultureName.Contains("-") Then
                 EndDatetime = Date.Parse(EndDTime, New CultureInfo(cultureName))
             Else

@@ -360,7 +360,6 @@ Partial Class Graph_Diagnostic_UPS
         Dim strEndDTime As String
         Dim node_DT As DataTable
         Dim NodeData As DataTable
-        Dim y_axis_title As String
         Dim i As Integer
         Dim dv As DataView
 
@@ -391,7 +390,6 @@ Partial Class Graph_Diagnostic_UPS
             strEndDTime = strEndTime.ToString(New CultureInfo("en-US"))
 
 
-            y_axis_title = ""
             i = 0
             'Get the SeriesName,NodeID and Data
             'Add one Y Axis. Have to chage it based on the Node Group(Site,sensor type etc.)
@@ -401,7 +399,6 @@ Partial Class Graph_Diagnostic_UPS
             row_count = 0
             nodeID = 0
 
-            Dim NodeDictionary As New Dictionary(Of Date, Double)
             SeriesName = ""
             listDevices = New StringBuilder
             For i = 0 To reordered_list.Count - 1
@@ -503,7 +500,6 @@ Partial Class Graph_Diagnostic_UPS
         Dim SeriesDataMultiBindedModel As ChartImportData.ChartOversizedDataBindModel
         Dim nodeID As Integer = 0
         Dim row_count As Integer = 0
-        Dim y_axis_title As String
         Dim i As Integer
         Dim SecYaxisData As DataTable
 
@@ -519,7 +515,6 @@ Partial Class Graph_Diagnostic_UPS
 
 
         Try
-            y_axis_title = ""
             i = 0
             'Get the SeriesName,NodeID and Data
             'Add one Y Axis. Have to chage it based on the Node Group(Site,sensor type etc.)
@@ -529,7 +524,6 @@ Partial Class Graph_Diagnostic_UPS
             row_count = 0
             nodeID = 0
 
-            Dim SecYaxisNodeDictionary As New Dictionary(Of Date, Double)
             SeriesName = ""
             listDevices = New StringBuilder
             For i = 0 To reordered_list.Count - 1
@@ -625,7 +619,6 @@ Partial Class Graph_Diagnostic_UPS
         Dim SeriesDataMultiBindedModel As ChartImportData.ChartOversizedDataBindModel
         Dim nodeID As Integer = 0
         Dim row_count As Integer = 0
-        Dim y_axis_title As String
         Dim i As Integer
         Dim TerYaxisData As DataTable
 
@@ -641,7 +634,6 @@ Partial Class Graph_Diagnostic_UPS
 
 
         Try
-            y_axis_title = ""
             i = 0
             'Get the SeriesName,NodeID and Data
             'Add one Y Axis. Have to chage it based on the Node Group(Site,sensor type etc.)
@@ -652,7 +644,6 @@ Partial Class Graph_Diagnostic_UPS
             row_count = 0
             nodeID = 0
 
-            Dim SecYaxisNodeDictionary As New Dictionary(Of Date, Double)
             SeriesName = ""
             listDevices = New StringBuilder
             For i = 0 To reordered_list.Count - 1
@@ -761,7 +752,6 @@ Partial Class Graph_Diagnostic_UPS
     'this will return deltaTimeStamp entries table for particular NODEID on particular Date timestamp
     Private Function GetData(ByVal NodeID As Int32, ByVal StartDate As String, ByVal EndDate As String, ByRef SeriesName As String, ByVal DataType As String, ByRef CompressedDataCount As Integer, ByVal Node_DataTable As DataTable) As DataTable
         Dim row_count As Integer
-        Dim strTime As String
         Dim strStartDTIme As DateTime
         Dim strendDTime As DateTime
         Dim StartDTIme As DateTime
@@ -789,7 +779,6 @@ Partial Class Graph_Diagnostic_UPS
             DataT.Columns.Add(XColumn)
             DataT.Columns.Add(New DataColumn("Y"))
 
-            strTime = ""
             NodeDictionary = New Dictionary(Of Date, Double)
 
             NodeCollectionLimit = Node_DataTable.Rows.Count
@@ -910,7 +899,6 @@ Partial Class Graph_Diagnostic_UPS
         Dim DbCmd As SqlCommand
         Dim DataReader As SqlDataReader
         Dim rowCount As Integer
-        Dim sqlStr As New StringBuilder
         Dim stmt As String = ""
         rowCount = 0
         'Retrieve data for PRIMYAXISNODECOLLECTION only between start and end date
@@ -934,7 +922,6 @@ Partial Class Graph_Diagnostic_UPS
             End Using
 
         Catch ex As System.Exception
-            Dim cGlobalObj As New CGlobal
 
             ErrorDisplay_Label.Text = globalObject.Error_Message
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
@@ -1149,7 +1136,6 @@ Partial Class Graph_Diagnostic_UPS
     End Function
 
     Private Sub FillNodeList()
-        Dim strUPSList As String = ""
         Dim strBatteryList As String = ""
 
         Try

@@ -403,16 +403,9 @@ Public Class Graph_Diagnostic_WFM
         Dim NodeID As Integer
         Dim DeviceID As Integer
         Dim SeriesName As String
-        Dim Node_DataTable As DataTable
-        Dim Rowcount As Integer = 0
         Dim STRowCount As Integer = 0
-        Dim Log_Value As Double = 0
         Dim CompressedDataCount As Integer
-        Dim EdCount As Integer = 0
-        Dim STCount As Integer = 0
         Dim data As Global.System.Data.DataTable
-        Dim ProductVersionTableDataView As System.Data.DataView
-        Dim SQL_string As String
         Dim STDateTime, EDDateTime As Date
 
         If SelectedNodeID_TextBox.Text = "" Then
@@ -446,14 +439,8 @@ Public Class Graph_Diagnostic_WFM
 
             Dim EDTimeStamp As String = EDDateTime.ToString(New CultureInfo("en-US"))
 
-            Dim DeviceType As String = ""
-            Dim NodeCount As Integer = 0
             NodeIDList = globalObject.GetNodeList(SelectedNodeID_TextBox.Text)
             NodeIDListCol = WTRNodeOrderlist(NodeIDList, STTimeStamp, EDTimeStamp, "Reading5")
-            EdCount = 0
-            STCount = 0
-            Dim XAxisMaxValue As Integer = 0
-            Dim Node_Dictionary As New Dictionary(Of DateTime, Double)
             Dim NodeIDUnits As String = ""
             Dim objDefaultView As DataView
             Dim objDataTable As DataTable
@@ -547,15 +534,9 @@ Public Class Graph_Diagnostic_WFM
         Dim NodeID As Integer
         Dim DeviceID As Integer
         Dim SeriesName As String
-        Dim Node_DataTable As DataTable
-        Dim Rowcount As Integer = 0
         Dim STRowCount As Integer = 0
-        Dim Log_Value As Double = 0
         Dim CompressedDataCount As Integer
-        Dim EdCount As Integer = 0
-        Dim STCount As Integer = 0
         Dim data As Global.System.Data.DataTable
-        Dim ProductVersionTableDataView As System.Data.DataView
 
         If SelectedNodeID_TextBox.Text = "" Then
             Exit Sub
@@ -565,14 +546,8 @@ Public Class Graph_Diagnostic_WFM
 
         Try
 
-            Dim DeviceType As String = ""
-            Dim NodeCount As Integer = 0
             NodeIDList = globalObject.GetNodeList(SelectedNodeID_TextBox.Text)
             NodeIDListCol = WTRNodeOrderlist(NodeIDList, StartDate, EndDate, "Reading4")
-            EdCount = 0
-            STCount = 0
-            Dim XAxisMaxValue As Integer = 0
-            Dim Node_Dictionary As New Dictionary(Of DateTime, Double)
             Dim NodeIDUnits As String = ""
             Dim objDefaultView As DataView
             Dim objDataTable As DataTable
@@ -652,15 +627,9 @@ Public Class Graph_Diagnostic_WFM
         Dim NodeID As Integer
         Dim DeviceID As Integer
         Dim SeriesName As String
-        Dim Node_DataTable As DataTable
-        Dim Rowcount As Integer = 0
         Dim STRowCount As Integer = 0
-        Dim Log_Value As Double = 0
         Dim CompressedDataCount As Integer
-        Dim EdCount As Integer = 0
-        Dim STCount As Integer = 0
         Dim data As Global.System.Data.DataTable
-        Dim ProductVersionTableDataView As System.Data.DataView
 
         If SelectedNodeID_TextBox.Text = "" Then
             Exit Sub
@@ -671,14 +640,8 @@ Public Class Graph_Diagnostic_WFM
 
         Try
 
-            Dim DeviceType As String = ""
-            Dim NodeCount As Integer = 0
             NodeIDList = globalObject.GetNodeList(SelectedNodeID_TextBox.Text)
             NodeIDListCol = WTRNodeOrderlist(NodeIDList, StartDate, EndDate, "Reading1")
-            EdCount = 0
-            STCount = 0
-            Dim XAxisMaxValue As Integer = 0
-            Dim Node_Dictionary As New Dictionary(Of DateTime, Double)
             Dim NodeIDUnits As String = ""
             Dim objDefaultView As DataView
             Dim objDataTable As DataTable
@@ -759,15 +722,9 @@ Public Class Graph_Diagnostic_WFM
         Dim NodeID As Integer
         Dim DeviceID As Integer
         Dim SeriesName As String
-        Dim Node_DataTable As DataTable
-        Dim Rowcount As Integer = 0
         Dim STRowCount As Integer = 0
-        Dim Log_Value As Double = 0
         Dim CompressedDataCount As Integer
-        Dim EdCount As Integer = 0
-        Dim STCount As Integer = 0
         Dim data As Global.System.Data.DataTable
-        Dim ProductVersionTableDataView As System.Data.DataView
 
         If SelectedNodeID_TextBox.Text = "" Then
             Exit Sub
@@ -778,14 +735,8 @@ Public Class Graph_Diagnostic_WFM
 
         Try
 
-            Dim DeviceType As String = ""
-            Dim NodeCount As Integer = 0
             NodeIDList = globalObject.GetNodeList(SelectedNodeID_TextBox.Text)
             NodeIDListCol = WTRNodeOrderlist(NodeIDList, StartDate, EndDate, "Reading2")
-            EdCount = 0
-            STCount = 0
-            Dim XAxisMaxValue As Integer = 0
-            Dim Node_Dictionary As New Dictionary(Of DateTime, Double)
             Dim NodeIDUnits As String = ""
             Dim objDefaultView As DataView
             Dim objDataTable As DataTable
@@ -897,16 +848,11 @@ Public Class Graph_Diagnostic_WFM
             ' This column has no type, so it defaults to String and each Y value is stored as text
             ' in the current culture.
             GraphDataTable.Columns.Add(New Global.System.Data.DataColumn("Y"))
-            Dim GOKey As String = ""
             Dim GODic As Dictionary(Of DateTime, Double) = New Dictionary(Of DateTime, Double)()
             Dim CompressedDataTableCount As Integer = 0
             Dim NodeCnt As Double = 0
             CompressedDataTableCount = Node_DataTable.Rows.Count
             Dim STDatetime As DateTime
-            Dim NodeCntBefo As Double = 0
-            Dim GOTemp As Double = 0
-            Dim GOTempBefo As Double = 0
-            Dim Log_Value As Double = 0
             Dim SysDatetime As DateTime
             Dim Log_dbval As Double = 0
             Dim dr As DataRow
@@ -1063,9 +1009,7 @@ Public Class Graph_Diagnostic_WFM
 
     Private Function GetTotalRowCount(ByVal NodeID As Integer, ByVal STDatetime As String, ByVal EndDatetime As String) As Integer
         Dim RowCount As Integer = 0
-        Dim TempCount As New Text.StringBuilder
         Dim SQL_String As String = ""
-        Dim NodeIDListCol As New List(Of Integer)
         ' The node id is placed straight into the text. The dates are sent as string parameters,
         ' which SQL Server converts.
         SQL_String = "SELECT Count(*) as [RowCount]  FROM [dbo].[WTRReadings]  where NodeID in(" & NodeID & ") and timestamp between @StartDT and @EndDT"
@@ -1085,7 +1029,6 @@ Public Class Graph_Diagnostic_WFM
                 ConnToSQL.Close()
             End Using
         Catch ex As Exception
-            Dim localGlobalObject As New CGlobal
             ErrorDisplay_Label.Text = globalObject.Error_Message
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
         End Try
@@ -1190,7 +1133,6 @@ Public Class Graph_Diagnostic_WFM
     End Function
 
     Private Function WTRNodeOrderlist(ByVal NodeIDListCol As List(Of Integer), ByVal stDatetime As String, ByVal edDatetime As String, ByVal Reading As String) As List(Of Integer)
-        Dim RowCount As Integer = 0
         Dim TempCount As New Text.StringBuilder
         Dim SQL_String As String = ""
 
@@ -1238,7 +1180,6 @@ Public Class Graph_Diagnostic_WFM
                 ConnToSQL.Close()
             End Using
         Catch ex As Exception
-            Dim localGlobalObject As New CGlobal
 
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
             ErrorDisplay_Label.Text = globalObject.Error_Message
@@ -1442,7 +1383,6 @@ Public Class Graph_Diagnostic_WFM
                 FirstDate = DateTime.Parse(FromDateStr)
             End If
 
-            Dim FirstDateTimeStamp = FirstDate.ToString(New CultureInfo("en-US"))
 
             If userLanguage.Contains("-") Then
                 SecondDate = DateTime.Parse(ToDateStr, New CultureInfo(userLanguage))

@@ -253,7 +253,6 @@ Partial Class Graph_UPSCurrent
 
                 Dim QF_endDT As String = endDT.ToString(New CultureInfo("en-US"))
 
-                Dim CurrentSiteID As String = ""
                 Dim CurrentNodeID As Integer = 0
 
                 Dim NodeListCol As List(Of Integer) = globalObject.GetNodeList(SelectedNodeID_TextBox.Text)
@@ -262,9 +261,6 @@ Partial Class Graph_UPSCurrent
 
                 Dim n As Integer = 0
                 Dim m As Integer = 0
-                Dim i As Integer = 0
-                Dim keyedCollection As Dictionary(Of DateTime, Double) = New Dictionary(Of DateTime, Double)()
-                Dim err As String = ""
 
 
                 ''Edit on 15/03/2011 to add multiple series
@@ -385,10 +381,7 @@ Partial Class Graph_UPSCurrent
             dt.Columns.Add(column)
 
             dt.Columns.Add(New DataColumn("Y"))
-            Dim min As Double
 
-            Dim nlen As Integer
-            Dim strTemp As String = ""
 
             Dim dicGraph As Dictionary(Of DateTime, Double) = New Dictionary(Of DateTime, Double)()
 
@@ -415,7 +408,6 @@ Partial Class Graph_UPSCurrent
                     dt.Rows.Add(DataRow)
                 Next
             Else
-                Dim CompressingData As Boolean = False
                 Dim CompressedReadingHistory As Dictionary(Of DateTime, Double)
                 Dim delta As Integer
                 dicGraph.Clear()
@@ -491,7 +483,6 @@ Partial Class Graph_UPSCurrent
     End Function
 
     Private Function WTRNodeOrderlist(ByVal NodeIDListCol As List(Of Integer), ByVal stDatetime As String, ByVal edDatetime As String, ByVal Reading As String) As List(Of Integer)
-        Dim ConnectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("TALVITRADataConnectionString").ConnectionString
         Dim sqlCmd As String = ""
         Dim ds As DataTable
 
@@ -506,7 +497,6 @@ Partial Class Graph_UPSCurrent
             i += 1
         End While
 
-        Dim whereClause As String = ""
 
         Dim NodeIDorderlist As List(Of Integer) = New List(Of Integer)
 
@@ -725,7 +715,6 @@ Partial Class Graph_UPSCurrent
                 sdt = DateTime.Parse(strStartDT)
             End If
 
-            Dim QF_sdt As String = sdt.ToString(New CultureInfo("en-US"))
 
             If culture.Contains("-") Then
                 myCultureInfo = New CultureInfo(culture)

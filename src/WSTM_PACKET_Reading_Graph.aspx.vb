@@ -268,7 +268,6 @@ Public Class Graph_Diagnostic_WSTM
         Try
             Dim CurrentThreadCulture As String
 
-            Dim USCulture As CultureInfo
             Dim endDT As DateTime
             Dim startDT As DateTime
 
@@ -294,13 +293,9 @@ Public Class Graph_Diagnostic_WSTM
             USEndDate = endDT.ToString(New CultureInfo("en-US"))
 
             Dim strSeriesName As String = ""
-            'Variable to keep track of the return node id
-            Dim RowCountNodeID As Integer = 0
-
             'variable to track row count for each returned node data
             Dim RowCount As Integer = 0
             Dim nodeId As Integer = 0
-            Dim PacketDictionary As New Dictionary(Of Date, Double)
             Dim RemainingSeriesName As String = ""
             Dim Node_List As Generic.List(Of Integer) = globalObject.GetNodeList(SelectedNodeID_TextBox.Text)
 
@@ -428,7 +423,6 @@ Public Class Graph_Diagnostic_WSTM
 
             NODEID_DataTable.Columns.Add(New DataColumn("Y"))
 
-            Dim PacketDictionary As New Dictionary(Of Date, Double)
             RowCount = Node_DataTable.Rows.Count
             Dim rowValue As Double
 
@@ -573,7 +567,6 @@ Public Class Graph_Diagnostic_WSTM
             End Using
 
         Catch ex As Exception
-            Dim errorGlobalObject As New CGlobal
             ErrorDisplay_Label.Text = globalObject.Error_Message
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)
         End Try
@@ -588,9 +581,7 @@ Public Class Graph_Diagnostic_WSTM
 
     Private Function GetTotalRowCount(ByVal NodeID As Integer, ByVal STDatetime As String, ByVal EndDatetime As String) As Integer
         Dim RowCount As Integer = 0
-        Dim Node_List As New StringBuilder
         Dim stSql As String = ""
-        Dim newListOfNodesToPlot As New Generic.List(Of Integer)
         ' count(*) always returns exactly one row, so the loop reads once.
         stSql = "select count(*) as count" & _
                 " from WSTMReadings_EngValue" & _
@@ -853,7 +844,6 @@ Public Class Graph_Diagnostic_WSTM
             Else
                 startDT = DateTime.Parse(StartDate)
             End If
-            Dim USstartDate As String = startDT.ToString(New CultureInfo("en-US"))
 
             If CurrentThreadCulture.Contains("-") = True Then
                 endDT = DateTime.Parse(EndDate, New CultureInfo(CurrentThreadCulture))
