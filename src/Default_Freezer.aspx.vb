@@ -189,10 +189,9 @@ Partial Class Default_Freezer
         Return 0
     End Function
     ''' <summary>
-    ''' Despite its name, the value written to the ByRef Precision argument is what callers keep in
-    ''' their Delta variables and later use as decimal places. The returned range, MaxValue minus
-    ''' MinValue, goes to the ResultN strings. When no node matches, 0 is returned and both ByRef
-    ''' arguments keep the caller's values.
+    ''' Fills the node's precision, which callers use as decimal places, and its detail. The
+    ''' returned range, MaxValue minus MinValue, is not used by the grid. When no node matches, 0 is
+    ''' returned and both ByRef arguments keep the caller's values.
     ''' </summary>
     Private Function GetNodeIDDelta(ByVal NodeID As Integer, ByRef Precision As Integer, ByRef NodeDetail As String) As Integer
         Dim i As Integer
@@ -289,9 +288,9 @@ Partial Class Default_Freezer
     Private Function GetDuplicateData() As Boolean
 
         ' Dates, not text, go to SQL Server, so neither side's date format can misread them.
-        Dim EndDayStr As Date
-        Dim StartDayStr As Date = Now.AddDays(-2)
-        EndDayStr = Now
+        Dim EndDay As Date
+        Dim StartDay As Date = Now.AddDays(-2)
+        EndDay = Now
         Dim conn As SqlConnection = Nothing
 
         Try
@@ -320,8 +319,8 @@ Partial Class Default_Freezer
             Next
             conn.Open()
             Dim command As SqlCommand = New SqlCommand(SqlStr.ToString(), conn)
-            command.Parameters.AddWithValue("@StartDay", StartDayStr)
-            command.Parameters.AddWithValue("@EndDay", EndDayStr)
+            command.Parameters.AddWithValue("@StartDay", StartDay)
+            command.Parameters.AddWithValue("@EndDay", EndDay)
             For NodeID = 0 To NodeList.Count - 1
                 command.Parameters.AddWithValue("@NodeID" & NodeID, NodeList(NodeID))
             Next
@@ -394,15 +393,11 @@ Partial Class Default_Freezer
     ''' </summary>
     Protected Sub GridGroupingControl_WFM_QueryCellStyleInfo(ByVal sender As Object, ByVal e As GridTableCellStyleInfoEventArgs) Handles GridGroupingControl_WFM.QueryCellStyleInfo
         Dim CellContent As String = ""
-        Dim Delta1 As Integer
-        Dim Delta2 As Integer
+        Dim Precision1 As Integer
+        Dim Precision2 As Integer
         Dim Stat1 As String
         Dim Stat2 As String
         Dim Stat5 As String
-        Dim Result1 As String
-        Dim Result2 As String
-        Dim Result5 As String
-        Dim Result6 As String
 
         Dim NodeDetail1 As String = ""
         Dim NodeDetail2 As String = ""
@@ -511,10 +506,10 @@ Partial Class Default_Freezer
                 Exit Sub
             End If
 
-            Delta1 = 0
-            Delta2 = 0
-            Dim Delta5 As Integer = 0
-            Dim Delta6 As Integer = 0
+            Precision1 = 0
+            Precision2 = 0
+            Dim Precision5 As Integer = 0
+            Dim Precision6 As Integer = 0
             NodeDetail1 = ""
             NodeDetail2 = ""
             NodeDetail3 = ""
@@ -522,10 +517,10 @@ Partial Class Default_Freezer
             ' Node1ID is a string, so + with an integer converts it to a number. For NodeID "100"
             ' the lookups are nodes 100, 101, 102 and 103, which feed Reading1, Reading2, Reading5
             ' and Reading4 in that order.
-            Result1 = GetNodeIDDelta(Node1ID, Delta1, NodeDetail1)
-            Result2 = GetNodeIDDelta(Node1ID + 1, Delta2, NodeDetail2)
-            Result5 = GetNodeIDDelta(Node1ID + 2, Delta5, NodeDetail3)
-            Result6 = GetNodeIDDelta(Node1ID + 3, Delta6, NodeDetail4)
+            GetNodeIDDelta(Node1ID, Precision1, NodeDetail1)
+            GetNodeIDDelta(Node1ID + 1, Precision2, NodeDetail2)
+            GetNodeIDDelta(Node1ID + 2, Precision5, NodeDetail3)
+            GetNodeIDDelta(Node1ID + 3, Precision6, NodeDetail4)
 
             ' Reading4 is shown as a label pair chosen by the fourth node's detail, and any value
             ' above 0 takes the first label. BINARY-C/O is the inverse of BINARY-O/C. Any other
@@ -579,38 +574,38 @@ Partial Class Default_Freezer
                 End If
             End If
 
-            ' Delta1 holds the node's precision here, and -1 shows the stored text unformatted.
+            ' A precision of -1 shows the stored text unformatted.
             ' For example, 4.567 with precision 1 becomes "4.6    -OK".
-            If Delta1 <> -1 And currentRecord.GetValue("Reading1") IsNot System.DBNull.Value Then
-                CellContent = FormatNumber(currentRecord.GetValue("Reading1"), Delta1, , , ) + "    -" + Stat1
+            If Precision1 <> -1 And currentRecord.GetValue("Reading1") IsNot System.DBNull.Value Then
+                CellContent = FormatNumber(currentRecord.GetValue("Reading1"), Precision1, , , ) + "    -" + Stat1
                 If e.TableCellIdentity.Column.Name = "Reading1" Then
                     CType(e.Style, GridStyleInfo).CellValue = CellContent
                 End If
-            ElseIf Delta1 = -1 And currentRecord.GetValue("Reading1") IsNot System.DBNull.Value Then
+            ElseIf Precision1 = -1 And currentRecord.GetValue("Reading1") IsNot System.DBNull.Value Then
                 CellContent = CType(currentRecord.GetValue("Reading1"), String) + "    -" + Stat1
                 If e.TableCellIdentity.Column.Name = "Reading1" Then
                     CType(e.Style, GridStyleInfo).CellValue = CellContent
                 End If
             End If
 
-            If Delta2 <> -1 And currentRecord.GetValue("Reading2") IsNot System.DBNull.Value Then
-                CellContent = FormatNumber(currentRecord.GetValue("Reading2"), Delta2, , , ) + "    -" + Stat2
+            If Precision2 <> -1 And currentRecord.GetValue("Reading2") IsNot System.DBNull.Value Then
+                CellContent = FormatNumber(currentRecord.GetValue("Reading2"), Precision2, , , ) + "    -" + Stat2
                 If e.TableCellIdentity.Column.Name = "Reading2" Then
                     CType(e.Style, GridStyleInfo).CellValue = CellContent
                 End If
-            ElseIf Delta2 = -1 And currentRecord.GetValue("Reading2") IsNot System.DBNull.Value Then
+            ElseIf Precision2 = -1 And currentRecord.GetValue("Reading2") IsNot System.DBNull.Value Then
                 CellContent = CType(currentRecord.GetValue("Reading2"), String) + "    -" + Stat2
                 If e.TableCellIdentity.Column.Name = "Reading2" Then
                     CType(e.Style, GridStyleInfo).CellValue = CellContent
                 End If
             End If
 
-            If Delta5 <> -1 And currentRecord.GetValue("Reading5") IsNot System.DBNull.Value Then
-                CellContent = FormatNumber(currentRecord.GetValue("Reading5"), Delta5, , , ) + "    -" + Stat5
+            If Precision5 <> -1 And currentRecord.GetValue("Reading5") IsNot System.DBNull.Value Then
+                CellContent = FormatNumber(currentRecord.GetValue("Reading5"), Precision5, , , ) + "    -" + Stat5
                 If e.TableCellIdentity.Column.Name = "Reading5" Then
                     CType(e.Style, GridStyleInfo).CellValue = CellContent
                 End If
-            ElseIf Delta5 = -1 And currentRecord.GetValue("Reading5") IsNot System.DBNull.Value Then
+            ElseIf Precision5 = -1 And currentRecord.GetValue("Reading5") IsNot System.DBNull.Value Then
                 CellContent = CType(currentRecord.GetValue("Reading5"), String) + "    -" + Stat5
                 If e.TableCellIdentity.Column.Name = "Reading5" Then
                     CType(e.Style, GridStyleInfo).CellValue = CellContent
