@@ -191,8 +191,8 @@ Partial Class Default_TALVITRA
     ''' </summary>
     Private Function GetDuplicateData() As Boolean
         ' Dates, not text, go to SQL Server, so neither side's date format can misread them.
-        Dim StartDateString As Date = DateAndTime.Now.AddDays(-2)
-        Dim EndDateString As Date = DateAndTime.Now
+        Dim StartDate As Date = DateAndTime.Now.AddDays(-2)
+        Dim EndDate As Date = DateAndTime.Now
         Dim sqlConnectionString As String
         Dim tempNodeList As List(Of Integer)
         Dim sqlCmd As SqlCommand
@@ -216,8 +216,8 @@ Partial Class Default_TALVITRA
             Next
             sqlConn.Open()
             sqlCmd = New SqlCommand(sqlString.ToString, sqlConn)
-            sqlCmd.Parameters.AddWithValue("@StartDate", StartDateString)
-            sqlCmd.Parameters.AddWithValue("@EndDate", EndDateString)
+            sqlCmd.Parameters.AddWithValue("@StartDate", StartDate)
+            sqlCmd.Parameters.AddWithValue("@EndDate", EndDate)
             For idx = 0 To tempNodeList.Count - 1
                 sqlCmd.Parameters.AddWithValue("@Node" & CStr(idx), tempNodeList.Item(idx))
             Next
@@ -417,7 +417,7 @@ Partial Class Default_TALVITRA
             Else
                 Dim nodePrecision As Integer = 0
                 Dim nodeDetail As String = ""
-                Dim SpanID As Integer = GetNodeIDDelta(CInt(nodeId), nodePrecision, nodeDetail)
+                Dim Span As Integer = GetNodeIDDelta(CInt(nodeId), nodePrecision, nodeDetail)
 
                 rowValue = CDec(parentRecord.GetValue("Reading"))
                 ' Binary node types show text: any reading above 0 maps to the first word, and 0
@@ -472,17 +472,17 @@ Partial Class Default_TALVITRA
                     If (e.TableCellIdentity.Column.Name = "Reading") Then
                         e.Style.CellValue = statusMessage
                     End If
-                ElseIf SpanID > 999 Then
+                ElseIf Span > 999 Then
                     statusMessage = CInt(rowValue)
                     If (e.TableCellIdentity.Column.Name = "Reading") Then
                         e.Style.CellValue = statusMessage
                     End If
-                ElseIf (SpanID > 99) Then
+                ElseIf (Span > 99) Then
                     statusMessage = FormatNumber(rowValue, 1, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
                     If (e.TableCellIdentity.Column.Name = "Reading") Then
                         e.Style.CellValue = statusMessage
                     End If
-                ElseIf (SpanID > 9) Then
+                ElseIf (Span > 9) Then
                     statusMessage = FormatNumber(rowValue, 2, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
                     If (e.TableCellIdentity.Column.Name = "Reading") Then
                         e.Style.CellValue = statusMessage
