@@ -226,15 +226,15 @@ Public Class Table_ST
         Try
             'Export GridViewAlerts
             Call Update(Session("SortField"), Session("SortType"))
-            Dim viewAldDs As DataTable = Me.GridGroupingControl_WSTMTable.DataSource
-            Dim ChangePassCurrContext As HttpContext = HttpContext.Current
-            ChangePassCurrContext.Response.Clear()
-            Dim intColsCount As Integer = viewAldDs.Columns.Count()
+            Dim dt As DataTable = Me.GridGroupingControl_WSTMTable.DataSource
+            Dim context As HttpContext = HttpContext.Current
+            context.Response.Clear()
+            Dim intColsCount As Integer = dt.Columns.Count()
             Dim i As Integer
             Dim outstring = New StringBuilder()
 
             For i = 0 To intColsCount - 1
-                outstring.Append(viewAldDs.Columns.Item(i).ToString() & vbTab)
+                outstring.Append(dt.Columns.Item(i).ToString() & vbTab)
             Next
             ' These renames only change headers whose source column is named Reading3, Reading4 or
             ' Reading5. Headers already named InletTemp and so on pass through unchanged.
@@ -242,24 +242,24 @@ Public Class Table_ST
             outstring.Replace("Reading4", "OutletTemp")
             outstring.Replace("Reading5", "DeltaTemp")
 
-            ChangePassCurrContext.Response.Write(outstring.ToString())
-            ChangePassCurrContext.Response.Write(Environment.NewLine)
-            Dim aldrow As DataRow
+            context.Response.Write(outstring.ToString())
+            context.Response.Write(Environment.NewLine)
+            Dim row As DataRow
 
-            For Each aldrow In viewAldDs.Rows
+            For Each row In dt.Rows
                 Dim j As Integer
                 For j = 0 To intColsCount - 1
                     ' Semicolons are stripped from each value. Columns are tab separated, and
                     ' every line, including the header, ends with a tab.
-                    ChangePassCurrContext.Response.Write(aldrow(j).ToString().Replace(";", String.Empty) & vbTab)
+                    context.Response.Write(row(j).ToString().Replace(";", String.Empty) & vbTab)
                 Next
-                ChangePassCurrContext.Response.Write(Environment.NewLine)
+                context.Response.Write(Environment.NewLine)
             Next
-            ChangePassCurrContext.Response.ContentType = "text/csv"
+            context.Response.ContentType = "text/csv"
             ' The .xls name makes a spreadsheet program open the tab-separated text, even though
             ' the content type says text/csv.
-            ChangePassCurrContext.Response.AppendHeader("Content-Disposition", "attachment; filename=TableHistory_WSTM.xls")
-            ChangePassCurrContext.Response.End()
+            context.Response.AppendHeader("Content-Disposition", "attachment; filename=TableHistory_WSTM.xls")
+            context.Response.End()
         Catch ex As System.Threading.ThreadAbortException
             ' Response.End ends the request by aborting the thread once the file is sent: no error.
         Catch ex As Exception
