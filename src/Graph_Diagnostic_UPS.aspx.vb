@@ -203,8 +203,8 @@ Partial Class Graph_Diagnostic_UPS
     ''' <remarks></remarks>
     Private Sub UpdateChartUserSettings()
         Dim StartDTIme As DateTime
-        Dim start As Double
-        Dim ennd As Double
+        Dim startRange As Double
+        Dim endRange As Double
         Dim EndDTIme As DateTime
         Dim Interval As Double
 
@@ -247,14 +247,14 @@ Partial Class Graph_Diagnostic_UPS
 
             StartDTIme = StartDT_TextBox.Text
             EndDTIme = EndDT_TextBox.Text
-            start = StartDTIme.ToOADate()
-            ennd = EndDTIme.ToOADate()
+            startRange = StartDTIme.ToOADate()
+            endRange = EndDTIme.ToOADate()
 
             Dim noOfTicks As Integer
             noOfTicks = 10
 
-            Interval = (ennd - start) / noOfTicks
-            Chart1.PrimaryXAxis.Range = New MinMaxInfo(start, ennd, Interval)
+            Interval = (endRange - startRange) / noOfTicks
+            Chart1.PrimaryXAxis.Range = New MinMaxInfo(startRange, endRange, Interval)
 
 
             'If you want to enable ToolTip, set the code like this
@@ -348,7 +348,7 @@ Partial Class Graph_Diagnostic_UPS
         Dim listDevices As StringBuilder
         Dim dt As DataTable
         Dim SeriesName As String = ""
-        Dim ComressDataCount As Integer = 0
+        Dim CompressedDataCount As Integer = 0
         Dim UnitName As String = ""
         Dim SeriesDataMultiBindedModel As ChartImportData.ChartOversizedDataBindModel
         Dim nodeID As Integer = 0
@@ -421,7 +421,7 @@ Partial Class Graph_Diagnostic_UPS
                 nodeID = reordered_list.Item(i)
                 UnitName = globalObject.GetNodeIDUnits(nodeID)
                 SeriesName = ""
-                ComressDataCount = 0
+                CompressedDataCount = 0
 
                 dv = dt.DefaultView
                 dv.RowFilter = "NodeID=" & nodeID
@@ -434,7 +434,7 @@ Partial Class Graph_Diagnostic_UPS
                     Continue For
                 End If
 
-                NodeData = GetData(nodeID, StartDate, EndDate, SeriesName, "NODEID", ComressDataCount, node_DT)
+                NodeData = GetData(nodeID, StartDate, EndDate, SeriesName, "NODEID", CompressedDataCount, node_DT)
 
 
                 If NodeData Is Nothing Then
@@ -462,7 +462,7 @@ Partial Class Graph_Diagnostic_UPS
                 AddHandler Chart1.ChartFormatAxisLabel, AddressOf Chart1_ChartFormatAxisLabel
 
                 'condition for no data in Datatable
-                If ComressDataCount = 0 Then
+                If CompressedDataCount = 0 Then
                     'hides the symbol marker for the series
                     ser.Style.Symbol.Size = New System.Drawing.Size(3, 3)
                     'Hides the small box in legend of widht(60 by default)
@@ -495,7 +495,7 @@ Partial Class Graph_Diagnostic_UPS
         Dim listDevices As StringBuilder
         Dim dt As DataTable
         Dim SeriesName As String = ""
-        Dim ComressDataCount As Integer = 0
+        Dim CompressedDataCount As Integer = 0
         Dim UnitName As String = ""
         Dim SeriesDataMultiBindedModel As ChartImportData.ChartOversizedDataBindModel
         Dim nodeID As Integer = 0
@@ -542,7 +542,7 @@ Partial Class Graph_Diagnostic_UPS
                 nodeID = reordered_list.Item(i)
                 UnitName = globalObject.GetNodeIDUnits(nodeID)
                 SeriesName = ""
-                ComressDataCount = 0
+                CompressedDataCount = 0
 
                 Dim dv As DataView = dt.DefaultView
                 dv.RowFilter = "NodeID=" & nodeID
@@ -554,7 +554,7 @@ Partial Class Graph_Diagnostic_UPS
                     Continue For
                 End If
 
-                SecYaxisData = GetData(nodeID, StartDate, EndDate, SeriesName, "TEMPERATURE", ComressDataCount, node_DT)
+                SecYaxisData = GetData(nodeID, StartDate, EndDate, SeriesName, "TEMPERATURE", CompressedDataCount, node_DT)
 
 
                 If SecYaxisData Is Nothing Then
@@ -583,7 +583,7 @@ Partial Class Graph_Diagnostic_UPS
                 'Display the label in X axis annotated with the formatted strings corresponding to categories
                 AddHandler Chart1.ChartFormatAxisLabel, AddressOf Chart1_ChartFormatAxisLabel
 
-                If ComressDataCount = 0 Then
+                If CompressedDataCount = 0 Then
                     ser.Style.Symbol.Size = New System.Drawing.Size(3, 3)
                     ser.Style.Symbol.Shape = Syncfusion.Windows.Forms.Chart.ChartSymbolShape.None
                     ser.Style.Symbol.ResetColor()
@@ -614,7 +614,7 @@ Partial Class Graph_Diagnostic_UPS
         Dim listDevices As StringBuilder
         Dim dt As DataTable
         Dim SeriesName As String = ""
-        Dim ComressDataCount As Integer = 0
+        Dim CompressedDataCount As Integer = 0
         Dim UnitName As String = ""
         Dim SeriesDataMultiBindedModel As ChartImportData.ChartOversizedDataBindModel
         Dim nodeID As Integer = 0
@@ -662,7 +662,7 @@ Partial Class Graph_Diagnostic_UPS
                 nodeID = reordered_list.Item(i)
                 UnitName = globalObject.GetNodeIDUnits(nodeID)
                 SeriesName = ""
-                ComressDataCount = 0
+                CompressedDataCount = 0
 
                 Dim dv As DataView = dt.DefaultView
                 dv.RowFilter = "NodeID=" & nodeID
@@ -674,7 +674,7 @@ Partial Class Graph_Diagnostic_UPS
                     Continue For
                 End If
 
-                TerYaxisData = GetData(nodeID, StartDate, EndDate, SeriesName, "RESISTANCE", ComressDataCount, node_DT)
+                TerYaxisData = GetData(nodeID, StartDate, EndDate, SeriesName, "RESISTANCE", CompressedDataCount, node_DT)
 
 
                 If TerYaxisData Is Nothing Then
@@ -703,7 +703,7 @@ Partial Class Graph_Diagnostic_UPS
                 'Display the label in X axis annotated with the formatted strings corresponding to categories
                 AddHandler Chart1.ChartFormatAxisLabel, AddressOf Chart1_ChartFormatAxisLabel
 
-                If ComressDataCount = 0 Then
+                If CompressedDataCount = 0 Then
                     ser.Style.Symbol.Size = New System.Drawing.Size(3, 3)
                     ser.Style.Symbol.Shape = Syncfusion.Windows.Forms.Chart.ChartSymbolShape.None
                     ser.Style.Symbol.ResetColor()
@@ -758,8 +758,8 @@ Partial Class Graph_Diagnostic_UPS
         Dim EndDTIme As DateTime
         Dim NodeDictionary As Dictionary(Of Date, Double)
         Dim Interval As Double
-        Dim start As Double
-        Dim ennd As Double
+        Dim startRange As Double
+        Dim endRange As Double
         Dim NodeCollectionLimit As Integer
         Dim DataT As DataTable
         Dim XColumn As DataColumn
@@ -880,13 +880,13 @@ Partial Class Graph_Diagnostic_UPS
             StartDTIme = StartDate
             'ENDING DATE TIME OF MAX X AXIS
             EndDTIme = EndDate
-            start = StartDTIme.ToOADate()
-            ennd = EndDTIme.ToOADate()
+            startRange = StartDTIme.ToOADate()
+            endRange = EndDTIme.ToOADate()
             Dim noOfTicks As Integer
             noOfTicks = 10
 
-            Interval = (ennd - start) / noOfTicks
-            Chart1.PrimaryXAxis.Range = New MinMaxInfo(start, ennd, Interval)
+            Interval = (endRange - startRange) / noOfTicks
+            Chart1.PrimaryXAxis.Range = New MinMaxInfo(startRange, endRange, Interval)
             Return DataT
         Catch ex As Exception
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)

@@ -297,11 +297,11 @@ Public Class Graph_Diagnostic_WFM
 
             ' These are OLE Automation dates counted in days, not minutes. The textboxes hold only
             ' a date, so the range runs from midnight to midnight.
-            Dim FromInMinitues As Double = FromDate.ToOADate
-            Dim ToInMinitues As Double = ToDate.ToOADate
+            Dim xMin As Double = FromDate.ToOADate
+            Dim xMax As Double = ToDate.ToOADate
 
-            Dim TotalSeconds As Double = (ToInMinitues - FromInMinitues) / 10
-            Chart1.PrimaryXAxis.Range = New MinMaxInfo(FromInMinitues, ToInMinitues, TotalSeconds)
+            Dim intervalX As Double = (xMax - xMin) / 10
+            Chart1.PrimaryXAxis.Range = New MinMaxInfo(xMin, xMax, intervalX)
 
 
             If Tooltip_CheckBox.Checked Then
@@ -848,7 +848,7 @@ Public Class Graph_Diagnostic_WFM
             ' This column has no type, so it defaults to String and each Y value is stored as text
             ' in the current culture.
             GraphDataTable.Columns.Add(New Global.System.Data.DataColumn("Y"))
-            Dim GODic As Dictionary(Of DateTime, Double) = New Dictionary(Of DateTime, Double)()
+            Dim dicGraph As Dictionary(Of DateTime, Double) = New Dictionary(Of DateTime, Double)()
             Dim CompressedDataTableCount As Integer = 0
             Dim NodeCnt As Double = 0
             CompressedDataTableCount = Node_DataTable.Rows.Count
@@ -932,29 +932,29 @@ Public Class Graph_Diagnostic_WFM
             Else
 
                 '' Adding the data to the graph dictionary.
-                GODic.Clear()
+                dicGraph.Clear()
 
                 For n As Integer = 0 To Node_DataTable.Rows.Count - 1
                     SeriesName = Node_DataTable.Rows(n).Item(5)
                     ' Only the first row for each timestamp is kept, because Dictionary.Add would
                     ' throw on a repeated key.
-                    If GODic.ContainsKey(CDate(Node_DataTable.Rows(n).Item(0))) = False Then
+                    If dicGraph.ContainsKey(CDate(Node_DataTable.Rows(n).Item(0))) = False Then
 
                         If DataType = "LSC" Then
                             If Node_DataTable.Rows(n).Item(1) Is DBNull.Value Then Continue For
-                            GODic.Add(CDate(Node_DataTable.Rows(n).Item(0)), CDbl(Node_DataTable.Rows(n).Item(1)))
+                            dicGraph.Add(CDate(Node_DataTable.Rows(n).Item(0)), CDbl(Node_DataTable.Rows(n).Item(1)))
                         ElseIf DataType = "HSC" Then
                             If Node_DataTable.Rows(n).Item(2) Is DBNull.Value Then Continue For
-                            GODic.Add(CDate(Node_DataTable.Rows(n).Item(0)), CDbl(Node_DataTable.Rows(n).Item(2)))
+                            dicGraph.Add(CDate(Node_DataTable.Rows(n).Item(0)), CDbl(Node_DataTable.Rows(n).Item(2)))
                         ElseIf DataType = "DOORSWITCH" Then
                             If Node_DataTable.Rows(n).Item(3) Is DBNull.Value Then Continue For
-                            GODic.Add(CDate(Node_DataTable.Rows(n).Item(0)), CDbl(Node_DataTable.Rows(n).Item(3)))
+                            dicGraph.Add(CDate(Node_DataTable.Rows(n).Item(0)), CDbl(Node_DataTable.Rows(n).Item(3)))
                         ElseIf DataType = "TEMPERATURE" Then
                             If Node_DataTable.Rows(n).Item(4) Is DBNull.Value Then Continue For
-                            GODic.Add(CDate(Node_DataTable.Rows(n).Item(0)), CDbl(Node_DataTable.Rows(n).Item(4)))
+                            dicGraph.Add(CDate(Node_DataTable.Rows(n).Item(0)), CDbl(Node_DataTable.Rows(n).Item(4)))
                         ElseIf DataType = "NODEID" Then
                             If Node_DataTable.Rows(n).Item(6) Is DBNull.Value Then Continue For
-                            GODic.Add(CDate(Node_DataTable.Rows(n).Item(0)), CDbl(Node_DataTable.Rows(n).Item(6)))
+                            dicGraph.Add(CDate(Node_DataTable.Rows(n).Item(0)), CDbl(Node_DataTable.Rows(n).Item(6)))
                         End If
 
                     End If
@@ -966,7 +966,7 @@ Public Class Graph_Diagnostic_WFM
 
                 ' DeltaVal comes from the per-node setting and is passed through unchanged. The
                 ' returned dictionary replaces the raw points for this series.
-                CompressedData = globalObject.GetCompressedData(GODic, DeltaVal)  'This function returns decimated data. In this way, the data for a very long time range is optimized for faster display.
+                CompressedData = globalObject.GetCompressedData(dicGraph, DeltaVal)  'This function returns decimated data. In this way, the data for a very long time range is optimized for faster display.
 
                 '' Transfering compressed data to graph data table.
                 For Each val As KeyValuePair(Of DateTime, Double) In CompressedData
@@ -994,10 +994,10 @@ Public Class Graph_Diagnostic_WFM
             Chart1.PrimaryXAxis.RangeType = ChartAxisRangeType.Set
             Dim FromDate As DateTime = StartDate
             Dim ToDate As DateTime = EndDate
-            Dim FromInMinitues As Double = FromDate.ToOADate
-            Dim ToInMinitues As Double = ToDate.ToOADate
-            Dim TotalSeconds As Double = (ToInMinitues - FromInMinitues) / 10
-            Chart1.PrimaryXAxis.Range = New MinMaxInfo(FromInMinitues, ToInMinitues, TotalSeconds)
+            Dim xMin As Double = FromDate.ToOADate
+            Dim xMax As Double = ToDate.ToOADate
+            Dim intervalX As Double = (xMax - xMin) / 10
+            Chart1.PrimaryXAxis.Range = New MinMaxInfo(xMin, xMax, intervalX)
             Return GraphDataTable
         Catch ex As Exception
             globalObject.Log(ex.Message, "TALVITRAWebApp", ModuleName)

@@ -268,15 +268,15 @@ Partial Class Graph_UPSCurrent
 
                 ''Create one datatable and pass this to get Tank values
                 Dim splittedCheckNodestring As New StringBuilder
-                Dim strj As Integer = 0
-                While strj < CheckNodeIDList.Count
-                    If strj <> 0 Then
+                Dim j As Integer = 0
+                While j < CheckNodeIDList.Count
+                    If j <> 0 Then
                         splittedCheckNodestring.Append(",")
-                        splittedCheckNodestring.Append(CheckNodeIDList(strj))
+                        splittedCheckNodestring.Append(CheckNodeIDList(j))
                     Else
-                        splittedCheckNodestring.Append(CheckNodeIDList(strj))
+                        splittedCheckNodestring.Append(CheckNodeIDList(j))
                     End If
-                    strj += 1
+                    j += 1
                 End While
 
                 Dim NodeID_DataTable As DataTable = globalObject.GetDataForGraph_WBC(splittedCheckNodestring.ToString, QF_startDT, QF_endDT, DataType)
@@ -691,9 +691,9 @@ Partial Class Graph_UPSCurrent
 
         Try
             UpdateGraph = True
-            Dim iInt As Integer = 0
+            Dim numOfDay As Integer = 0
             If e.Item.Text <> "" Then
-                iInt = CInt(e.Item.Text)
+                numOfDay = CInt(e.Item.Text)
             End If
 
             ' get the date
@@ -723,8 +723,8 @@ Partial Class Graph_UPSCurrent
                 edt = DateTime.Parse(strEndDT)
             End If
 
-            StartDT_TextBox.Text = edt.AddDays(-iInt)
-            StartDT_TextBox.Value = edt.AddDays(-iInt)
+            StartDT_TextBox.Text = edt.AddDays(-numOfDay)
+            StartDT_TextBox.Value = edt.AddDays(-numOfDay)
             If sdt.CompareTo(edt) = 1 Then
                 UpdateGraph = False
             End If
