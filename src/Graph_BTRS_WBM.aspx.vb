@@ -666,12 +666,12 @@ Partial Public Class Graph_BTRS_WBM
             Dim dict2 As New Dictionary(Of DateTime, Double)
 
             Dim DataCount As Integer = Node_DataTable.Rows.Count
-            Dim pointRSSI As Double = 0
+            Dim pointValue As Double = 0
 
             'if the total selected data on a day scale is less than 3000 points, display points as they are.
             '1 day of optimized data is about 2900, after the watchers has been completely turn on, 1 day read is about 2700 data point
             Dim currentDate As Date
-            Dim NodePointID As Integer
+            Dim NodeDeltaValue As Integer
             ' Below 3000 rows every stored reading becomes a point. From 3000 up, readings are
             ' first de-duplicated by timestamp and then thinned by GetCompressedData.
             If DataCount < 3000 Then
@@ -691,7 +691,7 @@ Partial Public Class Graph_BTRS_WBM
                         If (Log_CheckBox.Checked = True) AndAlso (Node_DataTable.Rows(i).Item(1) = 0) Then
                             Continue For
                         End If
-                        pointRSSI = Node_DataTable.Rows(i).Item(1) 'sequence
+                        pointValue = Node_DataTable.Rows(i).Item(1) 'sequence
 
                     ElseIf DataType = "RSSI" Then
                         If Node_DataTable.Rows(i).Item(2) Is DBNull.Value Then
@@ -700,12 +700,12 @@ Partial Public Class Graph_BTRS_WBM
                         If (Log_CheckBox.Checked = True) AndAlso (Node_DataTable.Rows(i).Item(2) = 0) Then
                             Continue For
                         End If
-                        pointRSSI = Node_DataTable.Rows(i).Item(2)
+                        pointValue = Node_DataTable.Rows(i).Item(2)
                     End If
 
                     datarow = datatable.NewRow()
                     datarow(0) = currentDate
-                    datarow(1) = pointRSSI
+                    datarow(1) = pointValue
                     datatable.Rows.Add(datarow)
                 Next
             Else
@@ -736,9 +736,9 @@ Partial Public Class Graph_BTRS_WBM
 
                 ' The delta is looked up per node and handed to GetCompressedData together with
                 ' the de-duplicated readings.
-                NodePointID = globalObject.GetNodeIDDelta(NodeID)
+                NodeDeltaValue = globalObject.GetNodeIDDelta(NodeID)
 
-                Dim dict As Dictionary(Of DateTime, Double) = globalObject.GetCompressedData(dict2, NodePointID)
+                Dim dict As Dictionary(Of DateTime, Double) = globalObject.GetCompressedData(dict2, NodeDeltaValue)
 
                 For Each pair As KeyValuePair(Of DateTime, Double) In dict
                     ' Zeros are filtered after compression, so the after-count logged below still
@@ -747,11 +747,11 @@ Partial Public Class Graph_BTRS_WBM
                         Continue For
                     End If
                     currentDate = pair.Key
-                    pointRSSI = pair.Value
+                    pointValue = pair.Value
 
                     datarow = datatable.NewRow()
                     datarow(0) = currentDate
-                    datarow(1) = pointRSSI
+                    datarow(1) = pointValue
                     datatable.Rows.Add(datarow)
                 Next
                 globalObject.Log(NodeID & " Data is compressed. PointsBeforeComp;PointsAfterComp" & DataCount & ";" & dict.Count, "TALVITRAWebApp", ModuleName)
@@ -917,11 +917,11 @@ Partial Public Class Graph_BTRS_WBM
         '    1) take the latest RSSI0 data of each node
         '    2) sort these nodes by descending order of RSSI0
         '    3) form a list of nodes in order
-        Dim commanode As New System.Text.StringBuilder()
+        Dim CommaNodeList As New System.Text.StringBuilder()
         For i As Integer = 0 To NodeIDListCol.Count - 1
-            commanode.Append(NodeIDListCol.Item(i))
+            CommaNodeList.Append(NodeIDListCol.Item(i))
             If i < NodeIDListCol.Count - 1 Then
-                commanode.Append(",")
+                CommaNodeList.Append(",")
             End If
         Next
 
@@ -940,7 +940,7 @@ Partial Public Class Graph_BTRS_WBM
 "where timestamp between '" & stDatetime & "' and '" & edDatetime & "' " &
 " Group BY NodeID ) reMax " &
 "ON re.NodeID = reMax.NodeID AND re.timestamp = reMax.timestamp " &
-"where" & vbTab & "re.NodeID in (" & commanode.ToString & ") " &
+"where" & vbTab & "re.NodeID in (" & CommaNodeList.ToString & ") " &
 " order by re.RSSI0 DESC "
         Try
             Dim dt As DataTable = globalObject.GetDBSelectResult(query, "")

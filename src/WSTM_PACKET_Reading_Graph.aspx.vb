@@ -358,10 +358,10 @@ Public Class Graph_Diagnostic_WSTM
 
                     series = New ChartSeries(strSeriesName, ChartSeriesType.Line)
                     ' "X" and "Y" must match the column names GetData creates.
-                    Dim model_08 As New ChartOversizedDataBindModel(Chart1, DT, "X", "Y")
+                    Dim model As New ChartOversizedDataBindModel(Chart1, DT, "X", "Y")
 
-                    InitChartBasedOnModel(model_08)
-                    series.SeriesModel = model_08
+                    InitChartBasedOnModel(model)
+                    series.SeriesModel = model
                     AddHandler series.PrepareStyle, AddressOf series_PrepareStyle
 
                     Chart1.Series.Add(series)
