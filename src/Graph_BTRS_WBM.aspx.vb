@@ -908,8 +908,7 @@ Partial Public Class Graph_BTRS_WBM
     End Sub
 
     Private Function GetFormattedLabelText(ByVal dtX As Date) As String
-        Dim labeltext As String = dtX.ToString
-        Return labeltext
+        Return dtX.ToString()
     End Function
 
     Private Function NodeOrderlist(ByVal NodeIDListCol As List(Of Integer), ByVal stDatetime As String, ByVal edDatetime As String) As List(Of Integer)

@@ -1126,10 +1126,8 @@ Public Class Graph_Diagnostic_WFM
 
 
     Private Function GetFormattedLabelText(ByVal dtX As Date) As String
-        Dim value As String
         ' The default ToString uses the current culture, which is set from the browser language.
-        value = dtX.ToString()
-        Return value
+        Return dtX.ToString()
     End Function
 
     Private Function WTRNodeOrderlist(ByVal NodeIDListCol As List(Of Integer), ByVal stDatetime As String, ByVal edDatetime As String, ByVal Reading As String) As List(Of Integer)

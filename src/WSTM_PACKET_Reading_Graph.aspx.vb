@@ -266,7 +266,7 @@ Public Class Graph_Diagnostic_WSTM
         Chart1.Series.Clear()
 
         Try
-            Dim CurrentThreadCulture As String
+            Dim cultureName As String
 
             Dim endDT As DateTime
             Dim startDT As DateTime
@@ -277,16 +277,16 @@ Public Class Graph_Diagnostic_WSTM
             ' Dates are parsed with the browser's first language when it names a specific culture
             ' (contains "-"), else with the current culture. They are then rewritten in en-US
             ' form, so a day-first "dd.MM.yyyy HH:mm" entry reaches SQL as "M/d/yyyy h:mm:ss tt".
-            CurrentThreadCulture = globalObject.FirstUserLanguage(Request)
-            If CurrentThreadCulture.Contains("-") = True Then
-                startDT = DateTime.Parse(StartDate, New CultureInfo(CurrentThreadCulture))
+            cultureName = globalObject.FirstUserLanguage(Request)
+            If cultureName.Contains("-") = True Then
+                startDT = DateTime.Parse(StartDate, New CultureInfo(cultureName))
             Else
                 startDT = DateTime.Parse(StartDate)
             End If
             USstartDate = startDT.ToString(New CultureInfo("en-US"))
 
-            If CurrentThreadCulture.Contains("-") = True Then
-                endDT = DateTime.Parse(EndDate, New CultureInfo(CurrentThreadCulture))
+            If cultureName.Contains("-") = True Then
+                endDT = DateTime.Parse(EndDate, New CultureInfo(cultureName))
             Else
                 endDT = DateTime.Parse(EndDate)
             End If
@@ -418,12 +418,10 @@ Public Class Graph_Diagnostic_WSTM
             Dim FromDate As DateTime = CDate(EndDate)
             Dim NODEID_DataTable As DataTable = New DataTable
             Dim column As DataColumn = New DataColumn("X", GetType(System.DateTime))
-            Dim RowCount As Integer
             NODEID_DataTable.Columns.Add(column)
 
             NODEID_DataTable.Columns.Add(New DataColumn("Y"))
 
-            RowCount = Node_DataTable.Rows.Count
             Dim rowValue As Double
 
             rowValue = 0
@@ -498,11 +496,8 @@ Public Class Graph_Diagnostic_WSTM
     End Sub
 
     Private Function GetFormattedLabelText(ByVal dtX As Date) As String
-        Dim text As String
         ' Uses the current culture's default date and time format.
-        text = dtX.ToString
-
-        Return text
+        Return dtX.ToString()
     End Function
 
 
@@ -829,24 +824,24 @@ Public Class Graph_Diagnostic_WSTM
                 ' the end date.
                 day = CInt(e.Item.Text)
             End If
-            Dim CurrentThreadCulture As String
+            Dim cultureName As String
             Dim endDT As DateTime
             Dim startDT As DateTime
 
             Dim EndDate As String
             Dim StartDate As String
-            CurrentThreadCulture = globalObject.FirstUserLanguage(Request)
+            cultureName = globalObject.FirstUserLanguage(Request)
 
             StartDate = StartDT_TextBox.Text
             EndDate = EndDT_TextBox.Text
-            If CurrentThreadCulture.Contains("-") = True Then
-                startDT = DateTime.Parse(StartDate, New CultureInfo(CurrentThreadCulture))
+            If cultureName.Contains("-") = True Then
+                startDT = DateTime.Parse(StartDate, New CultureInfo(cultureName))
             Else
                 startDT = DateTime.Parse(StartDate)
             End If
 
-            If CurrentThreadCulture.Contains("-") = True Then
-                endDT = DateTime.Parse(EndDate, New CultureInfo(CurrentThreadCulture))
+            If cultureName.Contains("-") = True Then
+                endDT = DateTime.Parse(EndDate, New CultureInfo(cultureName))
             Else
                 endDT = DateTime.Parse(EndDate)
             End If
