@@ -25,14 +25,14 @@ Partial Class Graph_Diagnostic_UPS
 
 
     ''' <summary>
-    ''' Page Load method.This method calls logogram gets fired while loading the page.
+    ''' Page Load method. It is fired while the page loads.
     ''' </summary>
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Response.Cache.SetCacheability(HttpCacheability.NoCache)
-        Dim strEndPage As String = ""
+        Dim strEndDTime As String = ""
         Dim NodeInfoArray() As CGlobal.NodeInfo
         Dim strSiteID As String = ""
         Dim strNodeID As String = ""
@@ -60,14 +60,14 @@ Partial Class Graph_Diagnostic_UPS
         InitializeControlSettings()
         ClearAllGraph()
         strStartDTime = StartDT_TextBox.Text & " " & StartTime_DropDownList.SelectedValue
-        strEndPage = EndDT_TextBox.Text & " " & EndTime_DropDownList.SelectedValue
+        strEndDTime = EndDT_TextBox.Text & " " & EndTime_DropDownList.SelectedValue
 
         If UpdateGraph Then
             ' The nodes come from the UPS, bank and battery lists here; a report request
             ' (CreateImage) names its own.
             FillNodeList()
             'Accumulating data of graphs for graph export as image
-            AddNode(strStartDTime, strEndPage)
+            AddNode(strStartDTime, strEndDTime)
         End If
         If Chart1.Series.Count = 0 Then
             Chart1.Legend.Text = ""
@@ -355,7 +355,7 @@ Partial Class Graph_Diagnostic_UPS
         Dim row_count As Integer = 0
         Dim strEndTime As DateTime
         Dim strStartTime As DateTime
-        Dim datTempStartDate As String
+        Dim cultureName As String
         Dim strStartDTime As String
         Dim strEndDTime As String
         Dim node_DT As DataTable
@@ -372,17 +372,17 @@ Partial Class Graph_Diagnostic_UPS
 
         Chart1.Series.BeginUpdate()
         Try
-            datTempStartDate = globalObject.FirstUserLanguage(Request)
-            If datTempStartDate.Contains("-") Then
-                strStartTime = DateTime.Parse(StartDate, New CultureInfo(datTempStartDate))
+            cultureName = globalObject.FirstUserLanguage(Request)
+            If cultureName.Contains("-") Then
+                strStartTime = DateTime.Parse(StartDate, New CultureInfo(cultureName))
             Else
                 strStartTime = DateTime.Parse(StartDate)
             End If
 
             strStartDTime = strStartTime.ToString(New CultureInfo("en-US"))
 
-            If datTempStartDate.Contains("-") Then
-                strEndTime = DateTime.Parse(EndDate, New CultureInfo(datTempStartDate))
+            If cultureName.Contains("-") Then
+                strEndTime = DateTime.Parse(EndDate, New CultureInfo(cultureName))
             Else
                 strEndTime = DateTime.Parse(EndDate)
             End If
@@ -1271,8 +1271,7 @@ Partial Class Graph_Diagnostic_UPS
 
     Protected Sub Menu1_MenuItemClick(sender As Object, e As MenuEventArgs) Handles Menu1.MenuItemClick
         Dim Duration As Integer = 0
-        Dim datTempEndDate As String
-        Dim datTempStartDate As String
+        Dim cultureName As String
         Dim strStartTime As String
         Dim strEndTime As String
         Dim strStartDTime As DateTime
@@ -1286,20 +1285,18 @@ Partial Class Graph_Diagnostic_UPS
             If e.Item.Text <> "" Then
                 Duration = e.Item.Text
             End If
-            datTempStartDate = globalObject.FirstUserLanguage(Request)
+            cultureName = globalObject.FirstUserLanguage(Request)
             strStartTime = StartDT_TextBox.Text
             strEndTime = EndDT_TextBox.Text
 
-            If datTempStartDate.Contains("-") Then
-                strStartDTime = DateTime.Parse(strStartTime, New CultureInfo(datTempStartDate))
+            If cultureName.Contains("-") Then
+                strStartDTime = DateTime.Parse(strStartTime, New CultureInfo(cultureName))
             Else
                 strStartDTime = DateTime.Parse(strStartTime)
             End If
 
-            datTempEndDate = strStartDTime.ToString(New CultureInfo("en-US"))
-
-            If datTempStartDate.Contains("-") Then
-                strEndDTime = DateTime.Parse(strEndTime, New CultureInfo(datTempStartDate))
+            If cultureName.Contains("-") Then
+                strEndDTime = DateTime.Parse(strEndTime, New CultureInfo(cultureName))
             Else
                 strEndDTime = DateTime.Parse(strEndTime)
             End If
