@@ -307,7 +307,6 @@ Partial Class AlarmHistory
         Dim enddt As String
         Dim numOfDay As Integer
 
-        Dim strStartDate As String
         Dim culture As String
         Try
             numOfDay = 0
@@ -321,7 +320,6 @@ Partial Class AlarmHistory
                 Startdate = DateTime.Parse(startdt)
             End If
 
-            strStartDate = Startdate.ToString(New System.Globalization.CultureInfo("en-US"))
             If culture.Contains("-") Then
                 Enddate = DateTime.Parse(enddt, New System.Globalization.CultureInfo(culture))
             Else

@@ -377,16 +377,15 @@ Partial Class AlarmHistory_UPSCurrent
             Dim EndDateTime As Date
             Dim SdateTime As String
             Dim EdateTime As String
-            Dim fTime As Integer
+            Dim numOfDay As Integer
             Dim strCulture As String
             Dim startdate As Date
-            Dim strNewStartDateTime As String
 
-            fTime = 0
+            numOfDay = 0
             If e.Item.Text <> "" Then
                 ' The menu item text is the day count and is converted to Integer here.
                 ' Non-numeric text throws and lands in the Catch.
-                fTime = e.Item.Text
+                numOfDay = e.Item.Text
             End If
 
             strCulture = globalObject.FirstUserLanguage(Request)
@@ -402,7 +401,6 @@ Partial Class AlarmHistory_UPSCurrent
             End If
 
 
-            strNewStartDateTime = startdate.ToString(New CultureInfo("en-US"))
 
 
             If (strCulture.Contains("-")) Then
@@ -413,8 +411,8 @@ Partial Class AlarmHistory_UPSCurrent
             ' The new start is the end date minus the chosen number of days; with 7 and an end
             ' date at midnight, the start becomes midnight seven days earlier. The start hour
             ' dropdown is left as it was.
-            StartDT_TextBox.Text = EndDateTime.AddDays(-fTime)
-            StartDT_TextBox.Value = EndDateTime.AddDays(-fTime)
+            StartDT_TextBox.Text = EndDateTime.AddDays(-numOfDay)
+            StartDT_TextBox.Value = EndDateTime.AddDays(-numOfDay)
 
             ' CompareTo returns 1 only when the typed start date is later than the end date.
             ' During a postback Page_Load only clears the error label, so that is all this call
