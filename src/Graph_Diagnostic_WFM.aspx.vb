@@ -295,7 +295,7 @@ Public Class Graph_Diagnostic_WFM
                 ToDate = CDate(EndDT_TextBox.Text)
             End If
 
-            ' These are OLE Automation dates counted in days, not minutes. The textboxes hold only
+            ' These are OLE Automation dates, counted in days. The textboxes hold only
             ' a date, so the range runs from midnight to midnight.
             Dim xMin As Double = FromDate.ToOADate
             Dim xMax As Double = ToDate.ToOADate
