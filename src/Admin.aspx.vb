@@ -54,13 +54,11 @@ Partial Class admin
             Dim File As System.IO.FileInfo
 
             'display Each File in the ListBox 
-            Dim fileitem As ListItem
             ListBox1.Items.Clear()
             For Each File In diFiles
-                fileitem = New ListItem(File.Name, DirName & "\" & File.Name)
                 ' The full path is stored as the item text because Button7_Click reads
                 ' SelectedItem.Text as the file path to open.
-                ListBox1.Items.Add(fileitem.Value)
+                ListBox1.Items.Add(DirName & "\" & File.Name)
             Next
             'Load data from SiteSettings
             GetSiteDetail()
