@@ -73,7 +73,6 @@ Partial Class Default_Freezer
             ' refreshed on every request.
             If Not Page.IsPostBack Then
                 CType(Me.GridGroupingControl_WFM.TableDescriptor.Columns.GetColumnDescriptor("Timestamp").Appearance.AnyCell, GridStyleInfo).Format = "MM/dd/yyyy HH:mm:ss"
-                NodeList = globalObject.GetNodeInfoListFromDB()
             End If
             GetDuplicateData()
             UpdateAlarmStatus()
@@ -429,7 +428,6 @@ Partial Class Default_Freezer
             If (POT <> 0) Then
                 Dim PeriodOfTimeSinceLastReading As DateTime
                 Dim LastReading As DateTime
-                PeriodOfTimeSinceLastReading = Now
                 PeriodOfTimeSinceLastReading = Now.AddSeconds(-POT)
                 ' If Timestamp is empty, LastReading stays at its minimum date and would count as
                 ' expired, but the No Data branch below is tested first.

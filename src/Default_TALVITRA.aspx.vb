@@ -49,7 +49,6 @@ Partial Class Default_TALVITRA
             NodeList = globalObject.GetNodeInfoListFromDB
             Dim RegKey As Microsoft.Win32.RegistryKey
             RegKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Cypress", False)
-            NodeList = globalObject.GetNodeInfoListFromDB
 
             ' Without the key (Nothing) the defaults stay.
             If RegKey IsNot Nothing Then
@@ -347,8 +346,7 @@ Partial Class Default_TALVITRA
             POT = sampleInterval * NodeSampleIntervalCount
 
             If (POT <> 0) Then
-                Dim timeStampNow As DateTime = DateAndTime.Now
-                timeStampNow = DateAndTime.Now.AddSeconds(-POT)
+                Dim timeStampNow As DateTime = DateAndTime.Now.AddSeconds(-POT)
                 Dim dtLastTimeStamp As DateTime
                 If parentRecord.GetValue("Timestamp").ToString() <> "" Then
                     dtLastTimeStamp = CDate(parentRecord.GetValue("Timestamp").ToString())
